@@ -17,15 +17,18 @@ Public Class ClienteServidor
     ' Opcional: solo se usa si el servidor local no responde.
     Public Const URL_NGROK As String = "https://tunel-remoto.example"
 
+    ' Variable de entorno COOLWORDPC_SERVIDOR: si está puesta, es la única url local que se prueba y la que se usa.
+    Public Shared ReadOnly URL_CONFIGURADA As String = If(Environment.GetEnvironmentVariable("COOLWORDPC_SERVIDOR"), "")
+
     ' Lista de urls locales a probar en orden. El de mayor prioridad va primero
     ' si responde.
-    Public Shared URLS_LOCALES() As String = {
+    Public Shared URLS_LOCALES() As String = If(URL_CONFIGURADA <> "", New String() {URL_CONFIGURADA}, New String() {
         "http://192.168.100.220:3000",
         "http://servidor-local.example:3000"
-    }
+    })
 
     ' Url local actual (se actualiza si el arranque detecta que el principal no responde)
-    Public Shared _urlLocalActual As String = "http://192.168.100.220:3000"
+    Public Shared _urlLocalActual As String = If(URL_CONFIGURADA <> "", URL_CONFIGURADA, "http://192.168.100.220:3000")
 
     Public Shared ReadOnly Property URL_LOCAL As String
         Get
@@ -56,7 +59,7 @@ Public Class ClienteServidor
                 Return
             End If
         Next
-        If Probar(URL_NGROK) Then
+        If URL_CONFIGURADA = "" AndAlso Probar(URL_NGROK) Then
             _urlActiva = URL_NGROK
         Else
             ' Nada responde. Fallback a la url local actual; el HTTP fallara

@@ -157,7 +157,7 @@ Partial Public Class CoolWordPc
                 If dlg.AlturaBarra <> alturaPersonalizada Then
                     alturaPersonalizada = dlg.AlturaBarra
                     Try
-                        altoBarra = CInt(Math.Round(alturaPersonalizada * Me.DeviceDpi / 96.0))
+                        altoBarra = CInt(Math.Round(alturaPersonalizada * Me.CreateGraphics().DpiX / 96.0))
                         If altoBarra < 22 Then altoBarra = 22
                         ColocarAppBar()
                         AplicarEsquinasRedondeadas()
@@ -471,7 +471,7 @@ Partial Public Class CoolWordPc
             lnkMail.LinkBehavior = LinkBehavior.HoverUnderline
             lnkMail.AutoSize = True
             lnkMail.Location = New Point(28, 266)
-            AddHandler lnkMail.Click, AddressOf TocoContacto
+            AddHandler lnkMail.Click, AddressOf OpcionEnviarMailSoporte_Click
             f.Controls.Add(lnkMail)
 
             ' Donaciones
@@ -492,7 +492,7 @@ Partial Public Class CoolWordPc
             btnPayPal.FlatAppearance.BorderSize = 0
             btnPayPal.Font = New Font("Segoe UI", 9.0!, FontStyle.Bold)
             btnPayPal.Cursor = Cursors.Hand
-            AddHandler btnPayPal.Click, AddressOf AbrirPayPal
+            AddHandler btnPayPal.Click, AddressOf OpcionVaso_Click
             f.Controls.Add(btnPayPal)
 
             Dim lnkPal = New LinkLabel()
@@ -503,7 +503,7 @@ Partial Public Class CoolWordPc
             lnkPal.LinkBehavior = LinkBehavior.HoverUnderline
             lnkPal.AutoSize = True
             lnkPal.Location = New Point(220, 346)
-            AddHandler lnkPal.Click, AddressOf AbrirLinkPayPal
+            AddHandler lnkPal.Click, AddressOf OpcionInvitarIA_Click
             f.Controls.Add(lnkPal)
 
             ' MercadoPago
@@ -515,7 +515,7 @@ Partial Public Class CoolWordPc
             lnkMP.LinkBehavior = LinkBehavior.HoverUnderline
             lnkMP.AutoSize = True
             lnkMP.Location = New Point(28, 382)
-            AddHandler lnkMP.Click, AddressOf CopiarMercadoPago
+            AddHandler lnkMP.Click, AddressOf OpcionMercadoPago_Click
             f.Controls.Add(lnkMP)
 
             Dim lblHint = New Label()

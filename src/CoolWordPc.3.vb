@@ -7,11 +7,6 @@ Partial Public Class CoolWordPc
     'medidor de FPS
     Private medidor As MedidorFps
 
-    'mensajes de la API AppBar
-    Private Const WM_DISPLAYCHANGE As Integer = &H7E
-    Private Const WM_SETTINGCHANGE As Integer = &H1A
-    Private Const WM_DPICHANGED As Integer = &H2E0
-
     'Confirmación antes de cerrar.
     Private Function MostrarConfirmacionCierre() As DialogResult
         Using f As New Form
@@ -168,9 +163,9 @@ Partial Public Class CoolWordPc
         ab.hWnd = Me.Handle
         ab.uCallbackMessage = WM_APPBAR
         If ubicacion = "Abajo" Then
-            ab.uEdge = ABE.ABE_BOTTOM
+            ab.uEdge = ABE_BOTTOM
         Else
-            ab.uEdge = ABE.ABE_TOP
+            ab.uEdge = ABE_TOP
         End If
         Return ab
     End Function
@@ -180,7 +175,7 @@ Partial Public Class CoolWordPc
         If appBarRegistrada Then Return
         Try
             Dim ab As APPBARDATA = DatosAppBar()
-            SHAppBarMessage(ABMsg.ABM_NEW, ab)
+            SHAppBarMessage(ABM_NEW, ab)
             ' Set before ColocarAppBar, because it returns at once while this flag is False.
             appBarRegistrada = True
             ColocarAppBar()
@@ -270,7 +265,7 @@ Partial Public Class CoolWordPc
 
             ' QUERYPOS may move or shrink rc to avoid the taskbar and other appbars; only its kept
             ' edge is used below.
-            SHAppBarMessage(ABMsg.ABM_QUERYPOS, abActual)
+            SHAppBarMessage(ABM_QUERYPOS, abActual)
 
             Dim altoDeseado As Integer = altoBarra
 
@@ -299,7 +294,7 @@ Partial Public Class CoolWordPc
             ' ===== Paso 2: Decirle a Windows que nadie mas use ese espacio =====
             ' Llamando a SETPOS con el rectangulo ajustado, las demas ventanas sabran
             ' que no deben ocupar esa franja de la pantalla
-            SHAppBarMessage(ABMsg.ABM_SETPOS, abActual)
+            SHAppBarMessage(ABM_SETPOS, abActual)
 
             ' ===== Paso 3: Posicionar nuestra ventana visual físicamente =====
             ' Usamos los valores confirmados por la API y aplicamos el ancho porcentual.
@@ -359,7 +354,7 @@ Partial Public Class CoolWordPc
         If Not appBarRegistrada Then Return
         Try
             Dim ab As APPBARDATA = DatosAppBar()
-            SHAppBarMessage(ABMsg.ABM_REMOVE, ab)
+            SHAppBarMessage(ABM_REMOVE, ab)
         Catch ex As Exception
         End Try
         ' Cleared even when ABM_REMOVE throws, so a later IniciarAppBar registers again.
@@ -480,6 +475,21 @@ Partial Public Class CoolWordPc
         End Try
     End Sub
 
+    ' Tick de timerGif: se repinta la barra para que avance el GIF del cooler.
+    Private Sub ActualizarGif(sender As Object, e As EventArgs)
+        panelBarra.Invalidate()
+    End Sub
+
+    ' Al cambiar de tamaño la ventana o el panel, las esquinas redondeadas siguen y se repinta.
+    Private Sub AlRedimensionarVentana(sender As Object, e As EventArgs)
+        AplicarEsquinasRedondeadas()
+        panelBarra.Invalidate()
+    End Sub
+
+    Private Sub AlRedimensionarPanel(sender As Object, e As EventArgs)
+        AlRedimensionarVentana(sender, e)
+    End Sub
+
     Private Sub ActualizarIp()
         Try
             Dim ip As String = ""
@@ -531,8 +541,8 @@ Partial Public Class CoolWordPc
             End If
 
             'FPS: solo si está activo el medidor
-            If mostrarFps AndAlso medidor IsNot Nothing AndAlso medidor.Activo Then
-                Dim fps As Double = medidor.Fps
+            If mostrarFps AndAlso medidorFps IsNot Nothing AndAlso medidorFps.Activo Then
+                Dim fps As Double = medidorFps.Fps
                 Dim txt As String
                 ' A negative fps means no reading, shown as "FPS -".
                 If fps < 0 Then txt = "FPS -" Else txt = "FPS " & Math.Round(fps).ToString("0")
@@ -565,10 +575,10 @@ Partial Public Class CoolWordPc
             ' repeated calls do not open the port twice while it is listening.
             If servidorHttp Is Nothing OrElse Not servidorHttp.Activo Then
                 servidorHttp = New ServidorHttpSensores(PUERTO_HTTP)
-                servidorHttp.ObtenerNombre = AddressOf ObtenerVersion
-                servidorHttp.ObtenerDatos = AddressOf ObtenerDatosSensores
-                servidorHttp.AlPedirBeep = AddressOf SolicitarBeep
-                servidorHttp.AlPedirApagado = AddressOf SolicitarApagado
+                servidorHttp.ObtenerNombre = AddressOf ObtenerNombrePc
+                servidorHttp.ObtenerDatos = AddressOf ObtenerJsonSensores
+                servidorHttp.AlPedirBeep = AddressOf PedirAlarmaEnUi
+                servidorHttp.AlPedirApagado = AddressOf PedirApagadoEnUi
                 If servidorHttp.Iniciar() Then
                     RegistrarEvento("HTTP escuchando en puerto " & PUERTO_HTTP)
                 Else

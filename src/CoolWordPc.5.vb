@@ -420,6 +420,8 @@ Partial Public Class CoolWordPc
     End Sub
 
     Private Sub AlMostrarVentana(ByVal sender As Object, ByVal e As EventArgs)
+        ' Guardado "Ocultarla (solo icono en la bandeja)": arranca solo con el icono.
+        If iniciarSoloBandeja Then AplicarModoSoloBandeja(True) : Return
         ' Ya no estamos en modo "solo bandeja" — Armado completo como al cargar
         iniciarSoloBandeja = False
         ColocarAppBar()
@@ -492,6 +494,8 @@ Partial Public Class CoolWordPc
         ' Cargar configuración ANTES de armar la barra
         CargarConfig()
         AplicarTopMost()
+        ' Medidor de FPS guardado como activo: se arranca ya.
+        If mostrarFps Then AplicarFps(True)
 
         ' Validar que ubicación sea una opción válida
         If ubicacion <> "Abajo" Then ubicacion = "Arriba"
@@ -508,6 +512,10 @@ Partial Public Class CoolWordPc
         ' Arrancamos los sensores y la conexion
         IniciarSensores()
         IniciarConexionWifi()
+        AsegurarFirewall()
+        IniciarServidorSensores()
+        IniciarAnuncioRed()
+        timerConexion.Start()
 
         ' Barrido inicial de caches, en segundo plano.
         Dim hiloLimpieza As New System.Threading.Thread(AddressOf BarrerCachesViejosAlArrancar)

@@ -168,7 +168,7 @@ Partial Public Class CoolWordPc
         Try
             RegistrarEvento("ALARMA recibida del telefono")
 
-            Dim hilo As New Threading.Thread(AddressOf ai)
+            Dim hilo As New Threading.Thread(AddressOf SonarSirenaSegura)
             hilo.IsBackground = True
             hilo.Start()
 
@@ -219,7 +219,7 @@ Partial Public Class CoolWordPc
             timerAlerta = New System.Windows.Forms.Timer()
             timerAlerta.Interval = 260
 
-            AddHandler timerAlerta.Tick, AddressOf aj
+            AddHandler timerAlerta.Tick, AddressOf TimerAlerta_Tick
             timerAlerta.Start()
 
         Catch
@@ -615,6 +615,65 @@ Partial Public Class CoolWordPc
         Dim hilo As New Thread(AddressOf CargarSensores)
         hilo.IsBackground = True
         hilo.Start()
+    End Sub
+
+    ' --- SENSORES: abre la biblioteca de hardware, anota los controles de fan y arranca la lectura ---
+    Private Sub CargarSensores()
+        Try
+            Dim equipo As New Computer()
+            equipo.Open()
+            computadora = equipo
+            For Each s As ISensor In ControlesVentilador()
+                controlesFan.Add(New String() {s.Hardware.Name, s.Name})
+                nombresFan.Add(s.Hardware.Name & " / " & s.Name)
+            Next
+            RegistrarEvento("SENSORES: " & equipo.Hardware.Length & " dispositivos, " & controlesFan.Count & " controles de fan")
+        Catch ex As Exception
+            RegistrarEvento("ERROR sensores: " & ex.Message)
+        End Try
+        ' Control propio del fan de las placas AMD (ADL); sin atiadlxx.dll queda no disponible.
+        adl = New ControlFanAdl()
+        fanGpuDisponible = adl.Inicializar() AndAlso adl.Disponible
+        Try
+            Me.BeginInvoke(New Action(Sub()
+                                          timerSensores.Interval = 2000
+                                          AddHandler timerSensores.Tick, AddressOf LeerSensores
+                                          timerSensores.Start()
+                                          LeerSensores(Nothing, EventArgs.Empty)
+                                      End Sub))
+        Catch
+        End Try
+    End Sub
+
+    ' --- SENSORES: todos los controles de fan (con su subhardware) ---
+    Private Function ControlesVentilador() As List(Of ISensor)
+        Dim lista As New List(Of ISensor)
+        For Each hw As IHardware In computadora.Hardware
+            For Each h As IHardware In New IHardware() {hw}.Concat(hw.SubHardware)
+                For Each s As ISensor In h.Sensors
+                    If s.SensorType = SensorType.Control AndAlso s.Control IsNot Nothing Then lista.Add(s)
+                Next
+            Next
+        Next
+        Return lista
+    End Function
+
+    ' --- FAN: fija todos los controles al porcentaje (negativo = automático); devuelve cuántos lo tomaron ---
+    Private Function AplicarVentilador(porcentaje As Integer) As Integer
+        Dim n As Integer = 0
+        For Each s As ISensor In ControlesVentilador()
+            Try
+                If porcentaje < 0 Then s.Control.SetDefault() Else s.Control.SetSoftware(porcentaje)
+                n += 1
+            Catch ex As Exception
+                RegistrarEvento("FAN error en " & s.Name & ": " & ex.Message)
+            End Try
+        Next
+        Return n
+    End Function
+
+    Private Sub RestaurarVentiladorAuto()
+        AplicarVentilador(-1)
     End Sub
 
 End Class

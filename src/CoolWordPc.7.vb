@@ -260,7 +260,7 @@ Partial Public Class CoolWordPc
             Dim r As String = If(rpm < 0, "-1", rpm.ToString())
             ' Sending runs on a background thread so network delays do not hold up the sensor
             ' tick. The strings are built here beforehand.
-            Dim th As New Threading.Thread(Sub() cliente.EnviarSensores(tc, tg, tp1, tp3, r))
+            Dim th As New Threading.Thread(Sub() EnviarLecturaServidor(tc, tg, tp1, tp3, r))
             th.IsBackground = True
             th.Start()
         Catch ex As Exception
@@ -289,15 +289,38 @@ Partial Public Class CoolWordPc
             End If
             If email = "" OrElse pass = "" Then
                 ' The window is queued on the UI thread. The BeginInvoke result is discarded.
-                Dim sinUso As Boolean = Me.BeginInvoke(New Action(AddressOf MostrarVentanaFanSilenciosa)) IsNot Nothing
+                Dim sinUso As Boolean = Me.BeginInvoke(New Action(AddressOf ConfigurarCuentaServidor)) IsNot Nothing
                 Return
             End If
-            Dim hilo As New Threading.Thread(Sub() cliente.IniciarSesion(email, pass))
+            Dim hilo As New Threading.Thread(Sub() IniciarSesionGuardada(email, pass))
             hilo.IsBackground = True
             hilo.Start()
         Catch ex As Exception
             RegistrarEvento("SERVIDOR conectar: " & ex.Message)
         End Try
+    End Sub
+
+    ' Conexión automática con la cuenta guardada (hilo de fondo): detecta el servidor, inicia sesión,
+    ' vincula la PC, arranca el envío automático y, 5 s después, la búsqueda silenciosa de actualizaciones.
+    Private Sub IniciarSesionGuardada(email As String, pass As String)
+        DetectarUrlServidor()
+        Dim nuevo As New ClienteServidor()
+        nuevo.AlPedirApagado = AddressOf ApagadoRemoto
+        nuevo.AlPedirBeep = AddressOf AlarmaRemota
+        Dim errL As String = ""
+        If Not nuevo.IniciarSesion(email, pass, errL) Then
+            RegistrarEvento("SERVIDOR login: " & errL)
+            Return
+        End If
+        cliente = nuevo
+        Dim errR As String = ""
+        If Not nuevo.VincularPc(nombrePc, "", VERSION_APP, errR) Then
+            RegistrarEvento("SERVIDOR vincular: " & errR)
+            Return
+        End If
+        RegistrarEvento("SERVIDOR: PC vinculada (id=" & nuevo.PcId.ToString() & ")")
+        nuevo.IniciarEnvioAutomatico(Nothing)
+        ChequearActualizacionDiferida()
     End Sub
 
     ' Guarda (y reutiliza las siguientes veces) la combinación de email y
@@ -449,6 +472,7 @@ Partial Public Class CoolWordPc
     End Sub
 
     Private Sub VerificarConexion(sender As Object, e As EventArgs)
+        If adbRuta Is Nothing Then adbRuta = BuscarAdb()
         If serial Is Nothing Then serial = DetectarSerial()
         If serial Is Nothing Then
             DetenerProceso()
@@ -506,7 +530,7 @@ Partial Public Class CoolWordPc
         Next
         Dim pathEnv As String = Environment.GetEnvironmentVariable("PATH")
         If pathEnv IsNot Nothing Then
-            For Each dir In pathEnv.Split(";"c)
+            For Each dir As String In pathEnv.Split(";"c)
                 Dim ruta As String = Path.Combine(dir, "adb.exe")
                 If File.Exists(ruta) Then Return ruta
             Next
@@ -539,7 +563,7 @@ Partial Public Class CoolWordPc
     Private Sub AplicarEsquinasRedondeadas()
         Try
             ' The radius scales with DPI: 14 at 96 dpi and 21 at 144 dpi, with a minimum of 4.
-            Dim radio As Integer = CInt(RADIO_ESQUINA * Me.DeviceDpi / 96.0)
+            Dim radio As Integer = CInt(RADIO_ESQUINA * Me.CreateGraphics().DpiX / 96.0)
             If radio < 4 Then radio = 4
             Dim ruta As New GraphicsPath()
             Dim ancho As Integer = Me.Width, alto As Integer = Me.Height

@@ -4,14 +4,14 @@ Imports Microsoft.Win32
 Partial Public Class CoolWordPc
     Inherits Form
 
-    Private Shared COLOR_FONDO As Color
-    Private Shared COLOR_TEXTO As Color
-    Private Shared COLOR_SUAVE As Color
-    Private Shared COLOR_VERDE As Color
-    Private Shared COLOR_ROJO As Color
+    Private Shared COLOR_FONDO As Color = Color.FromArgb(15, 23, 42)
+    Private Shared COLOR_TEXTO As Color = Color.FromArgb(226, 232, 240)
+    Private Shared COLOR_SUAVE As Color = Color.FromArgb(148, 163, 184)
+    Private Shared COLOR_VERDE As Color = Color.FromArgb(74, 222, 128)
+    Private Shared COLOR_ROJO As Color = Color.FromArgb(248, 113, 113)
     Private Shared COLOR_ALERTA As Color
     Private Shared COLOR_VERDE_TEMP As Color
-    Private Shared COLOR_FRIO As Color
+    Private Shared COLOR_FRIO As Color = Color.FromArgb(96, 165, 250)
     Private lblEstado As Label
     Private lblDetalle As Label
     Private lblConexion As Label
@@ -28,8 +28,8 @@ Partial Public Class CoolWordPc
     Private textoCooler As String = "—"
     Private estadoTexto As String = NOMBRE_REGISTRO
     Private Const VERSION_APP As String = "3.6"
-    Private Shared COLOR_AMARILLO As Color
-    Private Shared COLOR_CELESTE As Color
+    Private Shared COLOR_AMARILLO As Color = Color.FromArgb(250, 204, 21)
+    Private Shared COLOR_CELESTE As Color = Color.FromArgb(56, 189, 248)
     ''' <summary>
     ''' Instance initializers copy the shared colour values when the form is built; Color is a
     ''' structure, so later changes to the shared fields do not reach these fields.
@@ -110,8 +110,8 @@ Partial Public Class CoolWordPc
     ''' 736 is WM_DPICHANGED (0x2E0).
     ''' </summary>
     Private Const WM_DPICHANGED As Integer = 736  ' Cambio de escalado (%) del monitor
-    Private Shared HWND_TOPMOST As IntPtr
-    Private Shared HWND_NOTOPMOST As IntPtr
+    Private Shared HWND_TOPMOST As IntPtr = New IntPtr(-1)
+    Private Shared HWND_NOTOPMOST As IntPtr = New IntPtr(-2)
     Private Const EVENT_SYSTEM_FOREGROUND As UInteger = 3UI      ' API Win32: el foreground cambió (otra ventana toma el frente)
     Private Const WINEVENT_OUTOFCONTEXT As UInteger = &H0UI
     Private Const WINEVENT_SKIPOWNPROCESS As UInteger = &H2UI
@@ -445,6 +445,25 @@ Partial Public Class CoolWordPc
         End Try
         If tray IsNot Nothing Then
             tray.Visible = True
+        End If
+        ActualizarItemsBandeja()
+    End Sub
+
+    ' Solo bandeja: True oculta la barra (devuelve su espacio reservado) y deja solo el icono;
+    ' False la vuelve a mostrar registrada y colocada.
+    Private Sub AplicarModoSoloBandeja(activar As Boolean)
+        soloBandeja = activar
+        If activar Then
+            QuitarAppBar()
+            Me.Hide()
+            If tray IsNot Nothing Then tray.Visible = True
+        Else
+            modoBandeja = False
+            Me.Show()
+            IniciarAppBar()
+            Dim t As New Timer With {.Interval = 150}
+            AddHandler t.Tick, Sub() FinalizarReaplicarBarra(t)
+            t.Start()
         End If
         ActualizarItemsBandeja()
     End Sub

@@ -38,7 +38,7 @@ Public Module ProgramaCoolWordPc
         If pathVar IsNot Nothing Then
             ' An empty PATH entry yields plain "adb.exe", which is resolved against the current
             ' directory.
-            For Each dir In pathVar.Split(";"c)
+            For Each dir As String In pathVar.Split(";"c)
                 Dim rutaCompleta As String = Path.Combine(dir, "adb.exe")
                 If File.Exists(rutaCompleta) Then Return rutaCompleta
             Next
