@@ -5,5 +5,5 @@
 set -e
 cd "$(dirname "$0")"
 dotnet build QuadaLin.slnx
-exec ./aislado.sh env MONO_IOMAP=all xvfb-run -a -s "-screen 0 1600x900x24" sh -c \
+exec ./aislado.sh xvfb-run -a -s "-screen 0 1600x900x24" sh -c \
   'trayer --edge bottom --align right --widthtype pixel --width 100 --heighttype pixel --height 32 >/dev/null 2>&1 & sleep 1; dotnet test QuadaLin.slnx --no-build "$@"' pruebas "$@"

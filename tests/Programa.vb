@@ -36,9 +36,10 @@ Public Class Programa
         File.WriteAllLines(Archivo("servidor.dat"), {"ana@ejemplo.example", "clave1"})
     End Sub
 
+    ''' <summary>LocalApplicationData del programa (XDG_DATA_HOME), donde queda el stand-in de adb y sus archivos.</summary>
     Public ReadOnly Property Adb As String
         Get
-            Return Path.Combine(Carpeta, "datos", "Android", "Sdk", "platform-tools")
+            Return Path.Combine(Carpeta, "datos")
         End Get
     End Property
 

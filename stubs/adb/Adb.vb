@@ -49,10 +49,9 @@ Module Adb
                 Using fs As New FileStream(registro, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     If fs.Length < posicion Then posicion = 0
                     fs.Position = posicion
-                    Using sr As New StreamReader(fs)
-                        resto &= sr.ReadToEnd()
-                    End Using
-                    posicion = fs.Length
+                    Dim nuevos(CInt(fs.Length - posicion) - 1) As Byte
+                    posicion += fs.Read(nuevos, 0, nuevos.Length)
+                    resto &= Text.Encoding.UTF8.GetString(nuevos)
                 End Using
                 Dim corte As Integer = resto.LastIndexOf(vbLf)
                 If corte >= 0 Then
