@@ -553,7 +553,7 @@ Public Class ClienteServidor
         Dim hash As ULong = &HFFFFFFFF811C9DC5UL
         For Each ch In s
             hash = hash Xor CULng(AscW(ch))
-            hash = (hash * 16777619UL) And ULong.MaxValue
+            hash = CULng((CDec(hash) * 16777619D) Mod 18446744073709551616D)
         Next
         Dim sufijo = (hash And 65535UL).ToString("x4")
         Dim maxLen = 20

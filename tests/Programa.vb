@@ -167,6 +167,13 @@ Public Class Programa
         Thread.Sleep(500)
     End Sub
 
+    ''' <summary>Activa con un clic el aviso (MessageBox) con ese título y lo acepta con Enter.</summary>
+    Public Shared Sub Aceptar(titulo As String)
+        Dim r = EsperarVentana(titulo)
+        Clic(r.X + 3, r.Y + 3)
+        Tecla("Return")
+    End Sub
+
     Public Shared Sub Escribir(texto As String)
         Ejecutar("xdotool", "type --delay 20 """ & texto & """")
     End Sub

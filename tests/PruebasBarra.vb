@@ -30,8 +30,7 @@ Public Class PruebasBarra
             Programa.Clic(420, 129)
             Dim creditos = Programa.EsperarVentana("^Cr.*ditos$")
             Programa.Clic(creditos.X + 60, creditos.Y + 388)
-            Programa.EsperarVentana("^MercadoPago$")
-            Programa.Tecla("Return")
+            Programa.Aceptar("^MercadoPago$")
             Programa.Clic(creditos.X + 440, creditos.Y + 438)
             Assert.Null(Programa.Ventana("^Cr.*ditos$"))
         End Using

@@ -1,0 +1,148 @@
+Imports System.Drawing
+Imports System.IO
+Imports System.Net
+Imports Xunit
+
+''' <summary>La cuenta del servidor (con su stand-in en 127.0.0.1:3000): login, conexión automática,
+''' lecturas, comandos, estadísticas y actualizaciones.</summary>
+Public Class PruebasCuenta
+    Private Const CUENTA As String = "ana@ejemplo.example clave1 user"
+
+    Private Shared Sub Encolar(tipo As String)
+        Using w As New WebClient()
+            w.UploadString("http://127.0.0.1:3000/api/pcs/1/comandos", "{""tipo"":""" & tipo & """}")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ElPrimerArranqueAbreElLoginYGuardaLaCuenta()
+        Using p As New Programa()
+            Dim datos = p.Servidor(CUENTA)
+            File.Delete(p.Archivo("servidor.dat"))
+            p.Iniciar()
+            Dim d = Programa.EsperarVentana("Cuenta del servidor")
+            Programa.Clic(d.X + 100, d.Y + 124)
+            Programa.Escribir("ana@ejemplo.example")
+            Programa.Clic(d.X + 100, d.Y + 184)
+            Programa.Escribir("mala1")
+            Programa.Tecla("Return")
+            Threading.Thread.Sleep(1500)
+            ' El error del servidor en rojo en el diálogo, y nada guardado.
+            Using b = Programa.Captura()
+                Dim rojos = 0
+                For x = d.X + 24 To d.X + 396
+                    For y = d.Y + 240 To d.Y + 262
+                        If b.GetPixel(x, y).ToArgb() = Programa.COLOR_ROJO.ToArgb() Then rojos += 1
+                    Next
+                Next
+                Assert.True(rojos > 10)
+            End Using
+            Assert.False(File.Exists(p.Archivo("servidor.dat")))
+            Programa.Clic(d.X + 100, d.Y + 184)
+            Programa.Tecla("End BackSpace BackSpace BackSpace BackSpace BackSpace")
+            Programa.Escribir("clave1")
+            Programa.Tecla("Return")
+            Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=1)"), 10, "la vinculación")
+            Assert.Equal({"ana@ejemplo.example", "clave1"}, File.ReadAllLines(p.Archivo("servidor.dat")))
+            Assert.StartsWith("1 ", File.ReadAllText(Path.Combine(datos, "pcs.txt")))
+            ' "Uss: ana@…" en verde a la derecha de la barra.
+            Programa.Esperar(Function() Programa.PixelesEnBarra(Programa.COLOR_VERDE, 0.6, 1) > 20, 5, "el usuario en la barra")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConLaCuentaGuardadaEntraSolaEnviaLecturasYAtiendeComandos()
+        Using p As New Programa()
+            Dim datos = p.Servidor(CUENTA)
+            p.EquipoDePrueba()
+            p.Iniciar()
+            Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=1)"), 15, "la conexión automática")
+            Dim historial = Path.Combine(datos, "historial-1.txt")
+            Programa.Esperar(Function() File.Exists(historial) AndAlso File.ReadAllText(historial).Contains(" 52 -1 1200"), 15, "una lectura en el historial")
+
+            Encolar("beep")
+            Programa.Esperar(Function() Programa.PixelesEnBarra(PruebasServidores.ROJO_ALARMA) > 1000, 10, "la barra roja")
+
+            Encolar("apagar")
+            Programa.EsperarVentana("Apagado de emergencia", 10)
+            Programa.Esperar(Function() File.Exists(p.Apagados), 15, "el apagado")
+            Assert.Equal("/s /f /t 0", File.ReadAllText(p.Apagados).Trim())
+
+            Encolar("apagar")
+            Dim d = Programa.EsperarVentana("Apagado de emergencia", 10)
+            Programa.Clic(d.X + 290, d.Y + 166)   ' Cancelar
+            Programa.Esperar(Function() p.Log().Contains("APAGADO cancelado por el usuario"), 5, "la cancelación")
+            Threading.Thread.Sleep(10000)
+            Assert.Single(File.ReadAllLines(p.Apagados))
+        End Using
+    End Sub
+
+    Private Shared Function Panel(e As Rectangle) As String
+        Using b = Programa.Captura(), recorte = b.Clone(New Rectangle(e.X + 20, e.Y + 140, 920, 560), b.PixelFormat), ms As New MemoryStream()
+            recorte.Save(ms, Imaging.ImageFormat.Png)
+            Return Convert.ToBase64String(ms.ToArray())
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub EstadisticasMuestraLosPeriodosDelServidorYActualizarRecarga()
+        Using p As New Programa()
+            Dim datos = p.Servidor(CUENTA)
+            p.Iniciar()
+            Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=1)"), 15, "la conexión automática")
+            Dim historial = Path.Combine(datos, "historial-1.txt")
+            Dim f = "yyyy-MM-ddTHH:mm:ss"
+            File.WriteAllLines(historial, {
+                DateTime.Now.AddDays(-20).ToString(f) & " 90 80 3000",
+                DateTime.Now.AddDays(-3).ToString(f) & " 70 60 2000",
+                DateTime.Now.AddMinutes(-5).ToString(f) & " 50 -1 1000"})
+            Programa.Clic(400, 15, 3)
+            Programa.Clic(420, 85)
+            Dim e = Programa.EsperarVentana("sticas - ")
+            Dim hoy = Panel(e)
+            Programa.Clic(e.X + 180, e.Y + 108)
+            Dim semana = Panel(e)
+            Programa.Clic(e.X + 300, e.Y + 108)
+            Dim mes = Panel(e)
+            Assert.NotEqual(hoy, semana)
+            Assert.NotEqual(semana, mes)
+            File.AppendAllText(historial, DateTime.Now.ToString(f) & " 20 30 500" & vbLf)
+            Programa.Clic(e.X + 750, e.Y + 716)   ' Actualizar
+            Assert.NotEqual(mes, Panel(e))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BuscarActualizacionesComparaConLaVersionDelServidor()
+        Using p As New Programa()
+            Dim datos = p.Servidor(CUENTA)
+            File.WriteAllText(Path.Combine(datos, "version.json"), "{""version"":""3.6""}")
+            p.Iniciar()
+            Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=1)"), 15, "la conexión automática")
+            Threading.Thread.Sleep(6000)   ' la búsqueda silenciosa (5 s) no avisa nada con 3.6
+            Assert.Null(Programa.Ventana("^Actualizacion disponible$"))
+            Programa.Clic(400, 15, 3)
+            Programa.Clic(420, 107)
+            Programa.Aceptar("^Actualizaciones$")
+            File.WriteAllText(Path.Combine(datos, "version.json"), "{""version"":""3.7"",""archivos"":{""barra"":{""url"":""/descargas/QuadaLin.exe""}}}")
+            Programa.Clic(400, 15, 3)
+            Programa.Clic(420, 107)
+            Programa.EsperarVentana("^Actualizacion disponible$")
+            Programa.Tecla("Escape")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SinServidorEstadisticasYActualizacionesAvisanQueNoHayConexion()
+        Using p As New Programa()
+            p.Iniciar()
+            Programa.Clic(400, 15, 3)
+            Programa.Clic(420, 85)
+            Programa.Aceptar("^Estad.*sticas$")
+            Programa.Clic(400, 15, 3)
+            Programa.Clic(420, 107)
+            Programa.Aceptar("^Actualizaciones$")
+            Assert.Contains("SERVIDOR login: Sin conexión al servidor", p.Log())
+        End Using
+    End Sub
+End Class
