@@ -77,6 +77,28 @@ Public Class PruebasCuenta
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CambiarDeUsuarioDesdeLaBandejaGuardaYVinculaLaOtraCuenta()
+        Using p As New Programa()
+            Dim datos = p.Servidor(CUENTA, "beto@ejemplo.example clave2 admin")
+            p.Iniciar()
+            Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=1)"), 15, "la conexión automática")
+            Programa.Clic(1585, 885, 3)
+            Programa.Clic(1400, 820)   ' Cambiar de usuario…
+            Dim d = Programa.EsperarVentana("Cuenta del servidor")
+            Programa.Clic(d.X + 100, d.Y + 124)
+            Programa.Tecla("End") : Programa.Tecla("--repeat 25 BackSpace")
+            Programa.Escribir("beto@ejemplo.example")
+            Programa.Clic(d.X + 100, d.Y + 184)
+            Programa.Tecla("End") : Programa.Tecla("--repeat 10 BackSpace")
+            Programa.Escribir("clave2")
+            Programa.Tecla("Return")
+            Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=2)"), 10, "la otra cuenta")
+            Assert.Contains("SERVIDOR: cuenta actualizada (beto@ejemplo.example)", p.Log())
+            Assert.Equal({"beto@ejemplo.example", "clave2"}, File.ReadAllLines(p.Archivo("servidor.dat")))
+        End Using
+    End Sub
+
     Private Shared Function Panel(e As Rectangle) As String
         Using b = Programa.Captura(), recorte = b.Clone(New Rectangle(e.X + 20, e.Y + 140, 920, 560), b.PixelFormat), ms As New MemoryStream()
             recorte.Save(ms, Imaging.ImageFormat.Png)
@@ -112,23 +134,27 @@ Public Class PruebasCuenta
         End Using
     End Sub
 
+    ' "Descargar ahora?": No (el botón de la derecha del aviso).
+    Private Shared Sub NoDescargar()
+        Dim r = Programa.EsperarVentana("^Actualizacion disponible$", 20)
+        Programa.Clic(r.X + CInt(r.Width * 0.73), r.Bottom - 20)
+        Programa.Esperar(Function() Programa.Ventana("^Actualizacion disponible$") Is Nothing, 5, "el cierre del aviso")
+    End Sub
+
     <Fact>
-    Public Sub BuscarActualizacionesComparaConLaVersionDelServidor()
+    Public Sub LasActualizacionesSeAvisanSolasYAlBuscarlas()
         Using p As New Programa()
-            Dim datos = p.Servidor(CUENTA)
-            File.WriteAllText(Path.Combine(datos, "version.json"), "{""version"":""3.6""}")
+            Dim version = Path.Combine(p.Servidor(CUENTA), "version.json")
+            File.WriteAllText(version, "{""version"":""3.7"",""archivos"":{""barra"":{""url"":""/descargas/QuadaLin.exe""}}}")
             p.Iniciar()
-            Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=1)"), 15, "la conexión automática")
-            Threading.Thread.Sleep(6000)   ' la búsqueda silenciosa (5 s) no avisa nada con 3.6
-            Assert.Null(Programa.Ventana("^Actualizacion disponible$"))
+            NoDescargar()   ' la búsqueda silenciosa, 5 s después de conectar
+            Programa.Clic(400, 15, 3)
+            Programa.Clic(420, 107)
+            NoDescargar()
+            File.WriteAllText(version, "{""version"":""3.6""}")
             Programa.Clic(400, 15, 3)
             Programa.Clic(420, 107)
             Programa.Aceptar("^Actualizaciones$")
-            File.WriteAllText(Path.Combine(datos, "version.json"), "{""version"":""3.7"",""archivos"":{""barra"":{""url"":""/descargas/QuadaLin.exe""}}}")
-            Programa.Clic(400, 15, 3)
-            Programa.Clic(420, 107)
-            Programa.EsperarVentana("^Actualizacion disponible$")
-            Programa.Tecla("Escape")
         End Using
     End Sub
 
