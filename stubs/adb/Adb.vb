@@ -40,11 +40,11 @@ Module Adb
         Return 1
     End Function
 
-    ' Imprime las líneas del TAG que ya hay y sigue lo que se agregue, hasta que lo maten.
+    ' Imprime las líneas del TAG que ya hay y sigue lo que se agregue, hasta que lo maten o desaparezca su carpeta.
     Private Sub Seguir(registro As String, tag As String)
         Dim posicion As Long = 0
         Dim resto As String = ""
-        Do
+        Do While Directory.Exists(carpeta)
             If File.Exists(registro) Then
                 Using fs As New FileStream(registro, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     If fs.Length < posicion Then posicion = 0
