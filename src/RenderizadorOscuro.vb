@@ -15,9 +15,7 @@ Public Class RenderizadorOscuro
     End Sub
 
     Protected Overrides Sub OnRenderImageMargin(e As ToolStripRenderEventArgs)
-        Using b As New SolidBrush(C_FONDO)
-            e.Graphics.FillRectangle(b, e.AffectedBounds)
-        End Using
+        OnRenderToolStripBackground(e)
     End Sub
 
     Protected Overrides Sub OnRenderToolStripBorder(e As ToolStripRenderEventArgs)

@@ -162,6 +162,32 @@ Public Class Programa
         Thread.Sleep(700)
     End Sub
 
+    ''' <summary>Alto en pantalla de cada ítem del menú de la barra abierto con clic derecho en (400, 15).</summary>
+    Public Enum ItemMenu
+        Opciones = 27
+        Color = 56
+        Estadisticas = 85
+        BuscarActualizaciones = 107
+        Creditos = 129
+    End Enum
+
+    ''' <summary>Alto en pantalla de cada ítem del menú de la bandeja (icono de trayer abajo a la derecha).</summary>
+    Public Enum ItemBandeja
+        MostrarBarra = 770
+        Opciones = 799
+        CambiarDeUsuario = 820
+    End Enum
+
+    Public Shared Sub Menu(item As ItemMenu)
+        Clic(400, 15, 3)
+        Clic(420, item)
+    End Sub
+
+    Public Shared Sub MenuBandeja(item As ItemBandeja)
+        Clic(1585, 885, 3)
+        Clic(1400, item)
+    End Sub
+
     Public Shared Sub Tecla(tecla As String)
         Ejecutar("xdotool", "key " & tecla)
         Thread.Sleep(500)

@@ -27,7 +27,7 @@ Public Class PruebasBarra
             Assert.Equal(RESALTE.ToArgb(), Programa.ColorEn(560, 30).ToArgb())
             Assert.Equal(FONDO_MENU.ToArgb(), Programa.ColorEn(560, 66).ToArgb())
             ' Créditos, y en él el alias de MercadoPago se copia y se avisa.
-            Programa.Clic(420, 129)
+            Programa.Clic(420, Programa.ItemMenu.Creditos)
             Dim creditos = Programa.EsperarVentana("^Cr.*ditos$")
             Programa.Clic(creditos.X + 60, creditos.Y + 388)
             Programa.Aceptar("^MercadoPago$")
@@ -40,8 +40,7 @@ Public Class PruebasBarra
     Public Sub OpcionesSeGuardanYElProximoArranqueQuedaSoloEnLaBandeja()
         Using p As New Programa()
             p.Iniciar()
-            Programa.Clic(400, 15, 3)
-            Programa.Clic(420, 27)
+            Programa.Menu(Programa.ItemMenu.Opciones)
             Dim o = Programa.EsperarVentana("^Opciones$")
             Programa.Clic(o.X + 45, o.Y + 180)    ' Ocultarla (solo icono en la bandeja)
             Programa.Clic(o.X + 24, o.Y + 432)    ' IP
@@ -60,8 +59,7 @@ Public Class PruebasBarra
             p.Iniciar()
             Assert.False(BarraVisible())
             ' Menú de la bandeja → Opciones: "Ocultarla" sigue elegida y Guardar no la olvida.
-            Programa.Clic(1585, 885, 3)
-            Programa.Clic(1400, 799)
+            Programa.MenuBandeja(Programa.ItemBandeja.Opciones)
             Dim o = Programa.EsperarVentana("^Opciones$")
             Programa.Clic(o.X + 274, o.Y + 641)
             Assert.Contains("soloBandeja=1", File.ReadAllLines(p.Archivo("QuadaLin.cfg")))
@@ -73,8 +71,7 @@ Public Class PruebasBarra
     Public Sub ColorGuardaElColorElegido()
         Using p As New Programa()
             p.Iniciar()
-            Programa.Clic(400, 15, 3)
-            Programa.Clic(420, 56)
+            Programa.Menu(Programa.ItemMenu.Color)
             Dim d = Programa.EsperarVentana("^Color$")
             Programa.Clic(d.X + 14, d.Y + 54)    ' el rojo de los colores base
             Programa.Clic(d.X + 38, d.Y + 280)   ' OK
@@ -110,8 +107,7 @@ Public Class PruebasBarra
             p.Iniciar()
             Programa.Clic(Programa.AnchoPantalla() - 45, 15)
             Assert.False(BarraVisible())
-            Programa.Clic(1585, 885, 3)
-            Programa.Clic(1400, 770)
+            Programa.MenuBandeja(Programa.ItemBandeja.MostrarBarra)
             Programa.Esperar(AddressOf BarraVisible, 5, "la barra")
         End Using
     End Sub

@@ -83,8 +83,7 @@ Public Class PruebasCuenta
             Dim datos = p.Servidor(CUENTA, "beto@ejemplo.example clave2 admin")
             p.Iniciar()
             Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=1)"), 15, "la conexión automática")
-            Programa.Clic(1585, 885, 3)
-            Programa.Clic(1400, 820)   ' Cambiar de usuario…
+            Programa.MenuBandeja(Programa.ItemBandeja.CambiarDeUsuario)
             Dim d = Programa.EsperarVentana("Cuenta del servidor")
             Programa.Clic(d.X + 100, d.Y + 124)
             Programa.Tecla("End") : Programa.Tecla("--repeat 25 BackSpace")
@@ -118,8 +117,7 @@ Public Class PruebasCuenta
                 DateTime.Now.AddDays(-20).ToString(f) & " 90 80 3000",
                 DateTime.Now.AddDays(-3).ToString(f) & " 70 60 2000",
                 DateTime.Now.AddMinutes(-5).ToString(f) & " 50 -1 1000"})
-            Programa.Clic(400, 15, 3)
-            Programa.Clic(420, 85)
+            Programa.Menu(Programa.ItemMenu.Estadisticas)
             Dim e = Programa.EsperarVentana("sticas - ")
             Dim hoy = Panel(e)
             Programa.Clic(e.X + 180, e.Y + 108)
@@ -148,12 +146,10 @@ Public Class PruebasCuenta
             File.WriteAllText(version, "{""version"":""3.7"",""archivos"":{""barra"":{""url"":""/descargas/QuadaLin.exe""}}}")
             p.Iniciar()
             NoDescargar()   ' la búsqueda silenciosa, 5 s después de conectar
-            Programa.Clic(400, 15, 3)
-            Programa.Clic(420, 107)
+            Programa.Menu(Programa.ItemMenu.BuscarActualizaciones)
             NoDescargar()
             File.WriteAllText(version, "{""version"":""3.6""}")
-            Programa.Clic(400, 15, 3)
-            Programa.Clic(420, 107)
+            Programa.Menu(Programa.ItemMenu.BuscarActualizaciones)
             Programa.Aceptar("^Actualizaciones$")
         End Using
     End Sub
@@ -162,11 +158,9 @@ Public Class PruebasCuenta
     Public Sub SinServidorEstadisticasYActualizacionesAvisanQueNoHayConexion()
         Using p As New Programa()
             p.Iniciar()
-            Programa.Clic(400, 15, 3)
-            Programa.Clic(420, 85)
+            Programa.Menu(Programa.ItemMenu.Estadisticas)
             Programa.Aceptar("^Estad.*sticas$")
-            Programa.Clic(400, 15, 3)
-            Programa.Clic(420, 107)
+            Programa.Menu(Programa.ItemMenu.BuscarActualizaciones)
             Programa.Aceptar("^Actualizaciones$")
             Assert.Contains("SERVIDOR login: Sin conexión al servidor", p.Log())
         End Using

@@ -5,8 +5,7 @@ Imports Xunit
 Public Class PruebasFps
 
     Private Shared Sub ActivarEnOpciones()
-        Programa.Clic(400, 15, 3)
-        Programa.Clic(420, 27)
+        Programa.Menu(Programa.ItemMenu.Opciones)
         Dim o = Programa.EsperarVentana("^Opciones$")
         Programa.Clic(o.X + 24, o.Y + 516)    ' FPS de la GPU (PresentMon)
         Programa.Clic(o.X + 274, o.Y + 641)   ' Guardar
