@@ -1,6 +1,7 @@
 #!/bin/sh
 # iniciar.sh: compila y arranca QuadaLin aquí, dentro de la red privada (aislado.sh), con sus stand-ins:
-# el servidor de cuentas en 127.0.0.1:3000 (datos en ejecucion/servidor), adb en LocalApplicationData,
+# el servidor de cuentas en 127.0.0.1:3000 (datos en ejecucion/servidor; termina con el programa),
+# adb en LocalApplicationData (el que Mono corre lee devices.txt y SERIAL.log de ejecucion/datos/),
 # PresentMon junto al programa y shutdown primero en el PATH. Sin DISPLAY usa Xvfb (1600x900) con trayer.
 # QUADALIN_HWMON elige la raíz de hwmon (por defecto /sys/class/hwmon).
 set -e
@@ -21,10 +22,12 @@ if [ "${INICIAR_DENTRO:-}" != 1 ]; then
 fi
 R=$PWD/ejecucion
 mono stubs/ServidorCuentas/bin/Debug/net48/ServidorCuentas.exe "$R/servidor" 3000 >"$R/servidor.txt" 2>&1 &
+trap "kill $! 2>/dev/null" EXIT INT TERM
 cd "$R"
 export MONO_IOMAP=all COOLWORDPC_SERVIDOR=http://127.0.0.1:3000 XDG_DATA_HOME="$R/datos" PATH="$R/path:$PATH"
 if [ -n "${DISPLAY:-}" ]; then
-  exec mono QuadaLin.exe --barra
+  mono QuadaLin.exe --barra
+  exit
 fi
-exec xvfb-run -a -s "-screen 0 1600x900x24" sh -c \
+xvfb-run -a -s "-screen 0 1600x900x24" sh -c \
   'trayer --edge bottom --align right --widthtype pixel --width 100 --heighttype pixel --height 32 >/dev/null 2>&1 & mono QuadaLin.exe --barra'

@@ -91,7 +91,8 @@ Partial Public Class CoolWordPc
                     File.WriteAllText(rutaCredenciales, login.Email & vbCrLf & login.Password)
                     RegistrarEvento("SERVIDOR: cuenta actualizada (" & login.Email & ")")
 
-                    ' Crear cliente al servidor Apps
+                    ' Crear cliente al servidor Apps (el de la cuenta anterior deja de consultar)
+                    If cliente IsNot Nothing Then cliente.Detener()
                     cliente = New ClienteServidor()
                     cliente.AlPedirApagado = AddressOf ApagadoRemoto
                     cliente.AlPedirBeep = AddressOf AlarmaRemota

@@ -61,7 +61,7 @@ Partial Public Class CoolWordPc
         Loop
     End Sub
 
-    ' Reemplaza la línea de esa clave en QuadaLin.cfg, la barra lo relee y se repinta;
+    ' Reemplaza la línea de esa clave en QuadaLin.cfg, la barra lo relee y lo aplica como Opciones;
     ' responde con la configuración entera o con un error sin tocar nada.
     Private Function AplicarLineaConfiguracion(linea As String) As String
         linea = linea.Trim()
@@ -69,12 +69,25 @@ Partial Public Class CoolWordPc
         If p.Length <> 2 OrElse Array.IndexOf(CLAVES_CONFIG, p(0)) < 0 Then
             Return "ERROR: se espera clave=valor con una clave de QuadaLin.cfg"
         End If
+        If p(0) = "color" AndAlso Not Integer.TryParse(p(1), Nothing) Then Return "ERROR: color es un entero ARGB"
         Dim lineas As New List(Of String)(File.ReadAllLines(rutaConfig))
         Dim i As Integer = lineas.FindIndex(Function(l) l.StartsWith(p(0) & "="))
         If i >= 0 Then lineas(i) = linea Else lineas.Add(linea)
         File.WriteAllLines(rutaConfig, lineas)
         Me.Invoke(New Action(Sub()
+                                 Dim fpsAntes As Boolean = mostrarFps, ubicacionAntes As String = ubicacion
                                  CargarConfig()
+                                 If mostrarFps <> fpsAntes Then AplicarFps(mostrarFps)
+                                 If p(0) = "soloBandeja" Then AplicarModoSoloBandeja(iniciarSoloBandeja)
+                                 If p(0) = "altura" Then
+                                     altoBarra = Math.Max(22, CInt(Math.Round(alturaPersonalizada * Me.CreateGraphics().DpiX / 96.0)))
+                                     ColocarAppBar()
+                                     AplicarEsquinasRedondeadas()
+                                 End If
+                                 If ubicacion <> ubicacionAntes Then
+                                     QuitarAppBar()
+                                     IniciarAppBar()
+                                 End If
                                  ColocarAppBar()
                                  panelBarra.Invalidate()
                              End Sub))

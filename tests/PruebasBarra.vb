@@ -9,7 +9,7 @@ Public Class PruebasBarra
     Private Shared ReadOnly RESALTE As Color = Color.FromArgb(51, 65, 85)
     Private Shared ReadOnly FONDO_MENU As Color = Color.FromArgb(15, 23, 42)
 
-    Private Shared Function BarraVisible() As Boolean
+    Public Shared Function BarraVisible() As Boolean
         Return Programa.ColorEn(Programa.AnchoPantalla() \ 2, 15).ToArgb() <> Color.Black.ToArgb()
     End Function
 

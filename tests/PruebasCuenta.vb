@@ -8,9 +8,9 @@ Imports Xunit
 Public Class PruebasCuenta
     Private Const CUENTA As String = "ana@ejemplo.example clave1 user"
 
-    Private Shared Sub Encolar(tipo As String)
+    Private Shared Sub Encolar(tipo As String, Optional pc As Integer = 1)
         Using w As New WebClient()
-            w.UploadString("http://127.0.0.1:3000/api/pcs/1/comandos", "{""tipo"":""" & tipo & """}")
+            w.UploadString("http://127.0.0.1:3000/api/pcs/" & pc & "/comandos", "{""tipo"":""" & tipo & """}")
         End Using
     End Sub
 
@@ -78,7 +78,7 @@ Public Class PruebasCuenta
     End Sub
 
     <Fact>
-    Public Sub CambiarDeUsuarioDesdeLaBandejaGuardaYVinculaLaOtraCuenta()
+    Public Sub CambiarDeUsuarioDesdeLaBandejaVinculaLaOtraCuentaYDejaLaAnterior()
         Using p As New Programa()
             Dim datos = p.Servidor(CUENTA, "beto@ejemplo.example clave2 admin")
             p.Iniciar()
@@ -95,6 +95,12 @@ Public Class PruebasCuenta
             Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=2)"), 10, "la otra cuenta")
             Assert.Contains("SERVIDOR: cuenta actualizada (beto@ejemplo.example)", p.Log())
             Assert.Equal({"beto@ejemplo.example", "clave2"}, File.ReadAllLines(p.Archivo("servidor.dat")))
+            ' La cuenta anterior ya no consulta sus comandos; la nueva sí.
+            Encolar("beep", 1)
+            Threading.Thread.Sleep(7000)
+            Assert.DoesNotContain("ALARMA recibida", p.Log())
+            Encolar("beep", 2)
+            Programa.Esperar(Function() p.Log().Contains("ALARMA recibida"), 10, "la alarma de la otra cuenta")
         End Using
     End Sub
 

@@ -68,7 +68,7 @@ Public Class PruebasServidores
     End Function
 
     <Fact>
-    Public Sub LaConfiguracionRemotaCambiaLaBarraYRechazaLoQueNoEsUnaClave()
+    Public Sub LaConfiguracionRemotaCambiaLaBarraYRechazaLoQueNoPuedeLeer()
         Using p As New Programa(), ws As New ClientWebSocket()
             p.Iniciar()
             Dim ipAntes = Programa.PixelesEnBarra(Programa.COLOR_TEXTO, 0.6, 1)
@@ -89,7 +89,12 @@ Public Class PruebasServidores
             Dim antes = File.ReadAllText(cfg)
             Assert.StartsWith("ERROR", Mandar(ws, "nada"))
             Assert.StartsWith("ERROR", Mandar(ws, "clave=1"))
+            Assert.StartsWith("ERROR", Mandar(ws, "color=rojo"))
             Assert.Equal(antes, File.ReadAllText(cfg))
+
+            ' Se aplica como en Opciones: solo el icono de la bandeja.
+            Mandar(ws, "soloBandeja=1")
+            Programa.Esperar(Function() Not PruebasBarra.BarraVisible(), 5, "la barra oculta")
         End Using
     End Sub
 End Class
