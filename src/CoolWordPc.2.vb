@@ -157,13 +157,7 @@ Partial Public Class CoolWordPc
                 ' Alto personalizado (lo que el usuario eligió, en px lógicos/96).
                 If dlg.AlturaBarra <> alturaPersonalizada Then
                     alturaPersonalizada = dlg.AlturaBarra
-                    Try
-                        altoBarra = CInt(Math.Round(alturaPersonalizada * Me.CreateGraphics().DpiX / 96.0))
-                        If altoBarra < 22 Then altoBarra = 22
-                        ColocarAppBar()
-                        AplicarEsquinasRedondeadas()
-                    Catch ex As Exception
-                    End Try
+                    AplicarAlturaPersonalizada()
                 End If
 
                 ' Ancho personalizado (% de la pantalla).
@@ -181,17 +175,7 @@ Partial Public Class CoolWordPc
                 ' ubicación de la barra (top / bottom)
                 If dlg.Ubicacion <> ubicacion Then
                     ubicacion = dlg.Ubicacion
-                    Try
-                        QuitarAppBar()
-                        appBarRegistrada = False
-                        IniciarAppBar()
-                        ColocarAppBar()
-                    Catch ex As Exception
-                        Try
-                            File.AppendAllText(rutaLog, DateTime.Now.ToString("HH:mm:ss") & "  ERROR ubicacion: " & ex.Message & Environment.NewLine)
-                        Catch
-                        End Try
-                    End Try
+                    AplicarUbicacion()
                 End If
                 GuardarConfig()
                 panelBarra.Invalidate()
@@ -206,6 +190,32 @@ Partial Public Class CoolWordPc
         End Try
     End Sub
 
+
+    ' Alto personalizado (px lógicos/96) escalado al DPI; la barra se recoloca.
+    Private Sub AplicarAlturaPersonalizada()
+        Try
+            altoBarra = CInt(Math.Round(alturaPersonalizada * Me.CreateGraphics().DpiX / 96.0))
+            If altoBarra < 22 Then altoBarra = 22
+            ColocarAppBar()
+            AplicarEsquinasRedondeadas()
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ' La barra se registra de nuevo en su borde (ubicacion) y se coloca.
+    Private Sub AplicarUbicacion()
+        Try
+            QuitarAppBar()
+            appBarRegistrada = False
+            IniciarAppBar()
+            ColocarAppBar()
+        Catch ex As Exception
+            Try
+                File.AppendAllText(rutaLog, DateTime.Now.ToString("HH:mm:ss") & "  ERROR ubicacion: " & ex.Message & Environment.NewLine)
+            Catch
+            End Try
+        End Try
+    End Sub
 
     ' ================================= FPS DE JUEGOS ===================================
 

@@ -79,15 +79,8 @@ Partial Public Class CoolWordPc
                                  CargarConfig()
                                  If mostrarFps <> fpsAntes Then AplicarFps(mostrarFps)
                                  If p(0) = "soloBandeja" Then AplicarModoSoloBandeja(iniciarSoloBandeja)
-                                 If p(0) = "altura" Then
-                                     altoBarra = Math.Max(22, CInt(Math.Round(alturaPersonalizada * Me.CreateGraphics().DpiX / 96.0)))
-                                     ColocarAppBar()
-                                     AplicarEsquinasRedondeadas()
-                                 End If
-                                 If ubicacion <> ubicacionAntes Then
-                                     QuitarAppBar()
-                                     IniciarAppBar()
-                                 End If
+                                 If p(0) = "altura" Then AplicarAlturaPersonalizada()
+                                 If ubicacion <> ubicacionAntes Then AplicarUbicacion()
                                  ColocarAppBar()
                                  panelBarra.Invalidate()
                              End Sub))
