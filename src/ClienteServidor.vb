@@ -214,7 +214,7 @@ Public Class ClienteServidor
             If respuesta IsNot Nothing Then _ultimoOk = DateTime.Now
             ' Tambien guardamos al historial para las graficas (best-effort)
             Peticion("POST", "/api/pcs/" & _pcId & "/historial", json, "")
-            Return True
+            Return respuesta IsNot Nothing
         Catch ex As Exception
             Return False
         End Try

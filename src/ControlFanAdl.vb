@@ -4,6 +4,10 @@ Public Class ControlFanAdl
     Private Const ADL_ERR As Integer = 0
     Private Const ADL_OK As Integer = 0
     Private Const ADL_FANSPEED_INDEX As Integer = 0
+    ' Tipo de velocidad (porcentaje o RPM) y marca de velocidad fijada por el usuario de ADLFanSpeedValue.
+    Private Const ADL_SPEED_TYPE_PERCENT As Integer = 1
+    Private Const ADL_SPEED_TYPE_RPM As Integer = 2
+    Private Const ADL_FLAG_USER_DEFINED_SPEED As Integer = 1
 
     Private inicializado As Boolean = False
     ''' <summary>
@@ -20,7 +24,7 @@ Public Class ControlFanAdl
     Private Declare Ansi Function ADL_Adapter_NumberOfAdapters_Get Lib "atiadlxx.dll" (ByRef numAdapters As Integer) As Integer
     Private Declare Ansi Function ADL_Adapter_AdapterInfo_Get Lib "atiadlxx.dll" (ByVal info As IntPtr, ByVal size As Integer) As Integer
     Private Declare Ansi Function ADL_Overdrive5_Temperature_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef temperature As AdlPmActivity) As Integer
-    Private Declare Ansi Function ADL_Overdrive5_FanSpeed_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef fanSpeed As AdlPmActivity) As Integer
+    Private Declare Ansi Function ADL_Overdrive5_FanSpeed_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef fanSpeed As AdlPmFanSpeed) As Integer
     Private Declare Ansi Function ADL_Overdrive5_FanSpeed_Set Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef fanSpeed As AdlPmFanSpeed) As Integer
     Private Declare Ansi Function ADL_Overdrive5_FanSpeedInfo_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef info As AdlPmFanSpeedInfo) As Integer
     Private Declare Ansi Function ADL_Overdrive5_FanSpeedToDefault_Set Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer) As Integer
@@ -139,12 +143,13 @@ Public Class ControlFanAdl
         ' -1 means unavailable or a failed read, because 0 is a valid reading.
         If Not Disponible Then Return -1
         Try
-            Dim actividad As New AdlPmActivity()
+            Dim actividad As New AdlPmFanSpeed()
             ' Each structure passed to the library carries its own byte size, set before the call.
-            actividad.Size = Marshal.SizeOf(GetType(AdlPmActivity))
+            actividad.Size = Marshal.SizeOf(GetType(AdlPmFanSpeed))
+            actividad.SpeedType = ADL_SPEED_TYPE_PERCENT
             Dim resultado As Integer = ADL_Overdrive5_FanSpeed_Get(adapterIndex, ADL_FANSPEED_INDEX, actividad)
             If resultado = ADL_OK Then
-                Return actividad.CurrentValue
+                Return actividad.Speed
             End If
         Catch ex As Exception
         End Try
@@ -160,7 +165,7 @@ Public Class ControlFanAdl
             If resultado = ADL_OK Then
                 ' The maximum is kept at 1 or more, so a reported 0 does not turn every request
                 ' into 0. The first element is always 0.
-                Return New Integer() {0, Math.Max(1, info.FanSpeedValue)}
+                Return New Integer() {0, Math.Max(1, info.MaxRpm)}
             End If
         Catch ex As Exception
         End Try
@@ -181,7 +186,9 @@ Public Class ControlFanAdl
 
             Dim fanSpeed As New AdlPmFanSpeed()
             fanSpeed.Size = Marshal.SizeOf(GetType(AdlPmFanSpeed))
+            fanSpeed.SpeedType = ADL_SPEED_TYPE_RPM
             fanSpeed.Speed = rpm
+            fanSpeed.Flags = ADL_FLAG_USER_DEFINED_SPEED
 
             Dim resultado As Integer = ADL_Overdrive5_FanSpeed_Set(adapterIndex, ADL_FANSPEED_INDEX, fanSpeed)
             If resultado <> ADL_OK Then
@@ -234,11 +241,6 @@ Public Class ControlFanAdl
         Public DeviceNumber As Integer
         Public FunctionNumber As Integer
         Public VendorID As Integer
-        Public DeviceID As Integer
-        Public SubsystemVendorID As Integer
-        Public SubsystemID As Integer
-        Public SubsystemDeviceID As Integer
-        Public SubsystemSubsystemID As Integer
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=256)> Public AdapterName As String
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=256)> Public DisplayName As String
         Public Present As Integer
@@ -261,15 +263,19 @@ Public Class ControlFanAdl
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Ansi)>
     Private Structure AdlPmFanSpeed
         Public Size As Integer
+        Public SpeedType As Integer
         Public Speed As Integer
+        Public Flags As Integer
     End Structure
 
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Ansi)>
     Private Structure AdlPmFanSpeedInfo
         Public Size As Integer
-        Public NumFanSpeeds As Integer
-        Public FanSpeedValue As Integer
-        Public FanSpeedSupported As Integer
+        Public Flags As Integer
+        Public MinPercent As Integer
+        Public MaxPercent As Integer
+        Public MinRpm As Integer
+        Public MaxRpm As Integer
     End Structure
 
 End Class

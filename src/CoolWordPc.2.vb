@@ -78,7 +78,7 @@ Partial Public Class CoolWordPc
                     Dim datos() As String = File.ReadAllLines(rutaCredenciales)
                     If datos.Length >= 2 Then
                         emailGuardado = datos(0).Trim()
-                        passGuardado = datos(1).Trim()
+                        passGuardado = DescifrarClave(datos(1).Trim())
                     End If
                 Catch ex As Exception
                 End Try
@@ -88,7 +88,7 @@ Partial Public Class CoolWordPc
             Using login As New FormLoginServidor(emailGuardado, passGuardado)
                 If login.ShowDialog(Me) = DialogResult.OK AndAlso login.Conectado Then
                     ' Guardamos la cuenta
-                    File.WriteAllText(rutaCredenciales, login.Email & vbCrLf & login.Password)
+                    File.WriteAllText(rutaCredenciales, login.Email & vbCrLf & CifrarClave(login.Password))
                     RegistrarEvento("SERVIDOR: cuenta actualizada (" & login.Email & ")")
 
                     ' Crear cliente al servidor Apps (el de la cuenta anterior deja de consultar)
@@ -155,7 +155,7 @@ Partial Public Class CoolWordPc
                 End If
 
                 ' Alto personalizado (lo que el usuario eligió, en px lógicos/96).
-                If dlg.AlturaBarra <> alturaPersonalizada Then
+                If dlg.AlturaBarra <> If(alturaPersonalizada >= 22, alturaPersonalizada, 30) Then
                     alturaPersonalizada = dlg.AlturaBarra
                     AplicarAlturaPersonalizada()
                 End If
@@ -555,6 +555,8 @@ Partial Public Class CoolWordPc
             IconosApp.AplicarIcono(f)
             UtilForm.CentrarEnPantalla(f)
             f.ShowDialog()
+            ' La imagen del logo no se libera con el PictureBox: se libera aquí (y el archivo queda libre).
+            If logo.Image IsNot Nothing Then logo.Image.Dispose()
         End Using
     End Sub
 

@@ -365,7 +365,7 @@ Partial Public Class CoolWordPc
         MyBase.OnLoad(e)
         Try
             'DPI por monitor: evita que Windows escale la ventana y asi se coloca pixel-perfect.
-            SetProcessDpiAwarenessContext(-4)
+            SetProcessDpiAwarenessContext(New IntPtr(-4))
         Catch ex As Exception
         End Try
     End Sub
@@ -374,10 +374,10 @@ Partial Public Class CoolWordPc
     Protected Overrides Sub WndProc(ByRef m As Message)
         If m.Msg = WM_APPBAR Then
             Try
-                'lParam = 1 (ABN_POSCHANGED): cambió el espacio de trabajo.
+                'wParam = 1 (ABN_POSCHANGED): cambió el espacio de trabajo.
                 'Anti-bucle: si acabamos de posicionar hace menos de 1.5s, ignoramos
                 'el rebote para que no se mueva ni una vez más.
-                If m.LParam.ToInt32() = 1 Then
+                If m.WParam.ToInt32() = 1 Then
                     Dim ahora As Long = Environment.TickCount
                     ' Environment.TickCount is in milliseconds, so this is a 1.5 s window counted
                     ' from the last placement stamp.
@@ -540,8 +540,8 @@ Partial Public Class CoolWordPc
                 panelBarra.Invalidate()
             End If
 
-            'FPS: solo si está activo el medidor
-            If mostrarFps AndAlso medidorFps IsNot Nothing AndAlso medidorFps.Activo Then
+            'FPS: con el medidor pedido; si PresentMon terminó, Fps es -1 y se ve "FPS -"
+            If mostrarFps AndAlso medidorFps IsNot Nothing Then
                 Dim fps As Double = medidorFps.Fps
                 Dim txt As String
                 ' A negative fps means no reading, shown as "FPS -".

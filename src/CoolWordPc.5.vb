@@ -292,9 +292,9 @@ Partial Public Class CoolWordPc
         ' Reloj a la derecha
         Dim reservado As Integer = 58
         Try
-            Using f As New Font("Segoe UI", 8.5F, FontStyle.Bold)
-                If mostrarReloj AndAlso mostrarFecha AndAlso textoHora.Length > 0 Then reservado += CInt(panelBarra.CreateGraphics().MeasureString(textoHora, f).Width) + 16
-                If mostrarIp AndAlso textoIp.Length > 0 Then reservado += CInt(panelBarra.CreateGraphics().MeasureString("IP " & textoIp, f).Width) + 16
+            Using f As New Font("Segoe UI", 8.5F, FontStyle.Bold), g As Graphics = panelBarra.CreateGraphics()
+                If mostrarReloj AndAlso mostrarFecha AndAlso textoHora.Length > 0 Then reservado += CInt(g.MeasureString(textoHora, f).Width) + 16
+                If mostrarIp AndAlso textoIp.Length > 0 Then reservado += CInt(g.MeasureString("IP " & textoIp, f).Width) + 16
             End Using
         Catch ex As Exception
         End Try

@@ -29,6 +29,8 @@ Partial Public Class CoolWordPc
                     ns.Write(buf, 0, buf.Length)
                     ns.Flush()
                 End Using
+            Catch ex As IOException
+                ' El cliente se fue mientras se escribía: se sigue atendiendo a los demás.
             Catch ex As Exception
                 Exit Do
             End Try
@@ -70,8 +72,8 @@ Partial Public Class CoolWordPc
 
     Private Function IntentarConectar(ip As String) As Boolean
         If ip Is Nothing Then Return False
+        Dim c As New TcpClient()
         Try
-            Dim c As New TcpClient()
             Dim ar = c.BeginConnect(ip, 5058, Nothing, Nothing)
             If Not ar.AsyncWaitHandle.WaitOne(800) Then
                 c.Close()
@@ -82,17 +84,18 @@ Partial Public Class CoolWordPc
             Dim lector As New Thread(AddressOf LeerDeTelefono)
             lector.IsBackground = True
             lector.Start()
-            lblConexion.Text = "Conectado al teléfono (" & ip & ")"
+            Me.BeginInvoke(New Action(Sub() lblConexion.Text = "Conectado al teléfono (" & ip & ")"))
             Return True
         Catch ex As Exception
+            c.Close()
             Return False
         End Try
     End Function
 
     ' --- WIFI: lectura de comandos desde el teléfono ---
     Private Sub LeerDeTelefono()
+        Dim c = clienteWifi
         Try
-            Dim c = clienteWifi
             If c Is Nothing Then Return
             Dim ns As NetworkStream = c.GetStream()
             Dim buf() As Byte = New Byte(511) {}
@@ -117,7 +120,8 @@ Partial Public Class CoolWordPc
         Catch ex As Exception
             RegistrarEvento("WIFI lector excepcion: " & ex.Message)
         End Try
-        CerrarClienteWifi()
+        ' Solo cierra la conexión si sigue siendo la suya (el bucle Wi-Fi puede haber conectado otra).
+        If clienteWifi Is c Then CerrarClienteWifi()
     End Sub
 
     Private Sub ProcesarComando(linea As String)
@@ -262,7 +266,7 @@ Partial Public Class CoolWordPc
 
 
     Private Function MostrarDialogoApagado() As Boolean
-        Dim decision As Boolean = True
+        Dim decision As Boolean = False
         Dim dlg As New Form()
         dlg.Text = "CoolWordPc - Apagado de emergencia"
         dlg.ClientSize = New Size(440, 210)
@@ -454,8 +458,8 @@ Partial Public Class CoolWordPc
     End Function
 
     Private Function EsTelefono(ip As String) As Boolean
+        Dim c As New TcpClient()
         Try
-            Dim c As New TcpClient()
             Dim ar = c.BeginConnect(ip, 5058, Nothing, Nothing)
             If ar.AsyncWaitHandle.WaitOne(200) Then
                 c.EndConnect(ar)
@@ -464,6 +468,7 @@ Partial Public Class CoolWordPc
             End If
             c.Close()
         Catch
+            c.Close()
         End Try
         Return False
     End Function

@@ -282,7 +282,7 @@ Partial Public Class CoolWordPc
                     ' as having no credentials.
                     If lineas.Length >= 2 Then
                         email = lineas(0).Trim()
-                        pass = lineas(1).Trim()
+                        pass = DescifrarClave(lineas(1).Trim())
                     End If
                 Catch ex As Exception
                 End Try
@@ -329,12 +329,26 @@ Partial Public Class CoolWordPc
         Try
             ' This writes the two-line format that ConectarServidor reads back. Both sides trim
             ' the values.
-            File.WriteAllText(rutaCredenciales, email.Trim() & vbCrLf & password.Trim())
+            File.WriteAllText(rutaCredenciales, email.Trim() & vbCrLf & CifrarClave(password.Trim()))
             RegistrarEvento("SERVIDOR: credenciales guardadas")
         Catch ex As Exception
             RegistrarEvento("SERVIDOR guardar: " & ex.Message)
         End Try
     End Sub
+
+    ' La clave de servidor.dat va cifrada para el usuario de Windows (DPAPI), en Base64.
+    Private Shared Function CifrarClave(clave As String) As String
+        Return Convert.ToBase64String(Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(clave), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser))
+    End Function
+
+    ' Lo inverso de CifrarClave; la clave de un servidor.dat anterior, guardada tal cual, se lee tal cual.
+    Private Shared Function DescifrarClave(guardada As String) As String
+        Try
+            Return System.Text.Encoding.UTF8.GetString(Security.Cryptography.ProtectedData.Unprotect(Convert.FromBase64String(guardada), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser))
+        Catch ex As Exception
+            Return guardada
+        End Try
+    End Function
 
     ' Registra de forma periódica las temperaturas y revoluciones en el log.
     Private Sub EscribirLogSensores(tempCpu As Double, rpm As Integer, discos As List(Of String()))
@@ -482,6 +496,7 @@ Partial Public Class CoolWordPc
         ' If logcat has exited, for example because the cable was unplugged, the connection is
         ' restarted.
         If proceso Is Nothing OrElse proceso.HasExited Then
+            If proceso IsNot Nothing Then proceso.Dispose()
             proceso = Nothing
             IniciarConexion()
         End If
@@ -563,7 +578,10 @@ Partial Public Class CoolWordPc
     Private Sub AplicarEsquinasRedondeadas()
         Try
             ' The radius scales with DPI: 14 at 96 dpi and 21 at 144 dpi, with a minimum of 4.
-            Dim radio As Integer = CInt(RADIO_ESQUINA * Me.CreateGraphics().DpiX / 96.0)
+            Dim radio As Integer
+            Using g As Graphics = Me.CreateGraphics()
+                radio = CInt(RADIO_ESQUINA * g.DpiX / 96.0)
+            End Using
             If radio < 4 Then radio = 4
             Dim ruta As New GraphicsPath()
             Dim ancho As Integer = Me.Width, alto As Integer = Me.Height
@@ -573,7 +591,11 @@ Partial Public Class CoolWordPc
             ruta.AddArc(ancho - radio * 2 - 1, alto - radio * 2 - 1, radio * 2, radio * 2, 0, 90)
             ruta.AddArc(0, alto - radio * 2 - 1, radio * 2, radio * 2, 90, 90)
             ruta.CloseFigure()
+            ' La región anterior y el trazo se liberan: se recalcula en cada cambio de tamaño.
+            Dim anterior As Region = Me.Region
             Me.Region = New Region(ruta)
+            ruta.Dispose()
+            If anterior IsNot Nothing Then anterior.Dispose()
             Me.BackColor = COLOR_FONDO
         Catch ex As Exception
         End Try

@@ -84,8 +84,9 @@ Partial Public Class CoolWordPc
         Try
             Using frm As New FormLoginServidor("", "")
                 If frm.ShowDialog(Me) = DialogResult.OK AndAlso frm.Conectado Then
-                    File.WriteAllText(rutaCredenciales, frm.Email & vbCrLf & frm.Password)
+                    File.WriteAllText(rutaCredenciales, frm.Email & vbCrLf & CifrarClave(frm.Password))
                     RegistrarEvento("SERVIDOR: cuenta configurada (" & frm.Email & ")")
+                    If cliente IsNot Nothing Then cliente.Detener()
                     cliente = New ClienteServidor()
                     cliente.AlPedirApagado = AddressOf ApagadoRemoto
                     cliente.AlPedirBeep = AddressOf AlarmaRemota

@@ -221,7 +221,7 @@ Partial Public Class CoolWordPc
 
     Private Declare Function SetForegroundWindow Lib "user32.dll" (hWnd As IntPtr) As Boolean
 
-    Private Declare Function SetProcessDpiAwarenessContext Lib "user32.dll" (value As Integer) As Boolean
+    Private Declare Function SetProcessDpiAwarenessContext Lib "user32.dll" (value As IntPtr) As Boolean
 
     Public Sub New(Optional iniciarBandeja As Boolean = False)
         ' Full painting in WM_PAINT plus double buffering cuts flicker on a bar that redraws

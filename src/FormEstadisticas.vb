@@ -158,6 +158,10 @@ Public Class FormEstadisticas
     ''' capitalised label uses Substring(0, 1).
     ''' </summary>
     Private Sub CargarPeriodo(periodo As String)
+        ' Los paneles y etiquetas del periodo anterior se liberan (Clear solo los quita).
+        For Each anterior As Control In panelContenido.Controls.Cast(Of Control)().ToList()
+            anterior.Dispose()
+        Next
         panelContenido.Controls.Clear()
 
         ' Button colours are set before any early return. The chosen period stays highlighted even
@@ -673,7 +677,7 @@ Public Class FormEstadisticas
     Private Sub CentrarEnPantalla()
         Try
             Dim area As Rectangle = Screen.PrimaryScreen.WorkingArea
-            Me.Location = New Point(CInt(area.Width / 2 - Me.Width / 2), CInt(area.Height / 2 - Me.Height / 2))
+            Me.Location = New Point(area.X + CInt(area.Width / 2 - Me.Width / 2), area.Y + CInt(area.Height / 2 - Me.Height / 2))
         Catch ex As Exception
 
         End Try

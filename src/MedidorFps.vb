@@ -25,6 +25,9 @@ Public Class MedidorFps
     Private _rutaPresentMon As String = ""
     Private _lock As New Object()
 
+    Private Declare Function GetForegroundWindow Lib "user32.dll" () As IntPtr
+    Private Declare Function GetWindowThreadProcessId Lib "user32.dll" (ByVal hWnd As IntPtr, ByRef processId As Integer) As Integer
+
     ''' <summary>¿PresentMon está ejecutándose y funcionando?</summary>
     Public ReadOnly Property Activo As Boolean
         Get
@@ -141,6 +144,7 @@ Public Class MedidorFps
         ' PresentMon emite CSV línea a línea. Primera línea = cabecera, el resto son filas de datos.
         Dim indiceMs As Integer = -1
         Dim indiceProc As Integer = -1
+        Dim indicePid As Integer = -1
         Dim esCabecera As Boolean = True
         Try
             While Not _cancelar
@@ -154,6 +158,7 @@ Public Class MedidorFps
                     For i As Integer = 0 To campos.Length - 1
                         Dim nombre As String = campos(i).Trim()
                         If nombre = "msBetweenPresents" Then indiceMs = i
+                        If nombre = "ProcessID" Then indicePid = i
                         ' If both columns are present, the later one wins.
                         If nombre = "Application" OrElse nombre = "ProcessName" Then indiceProc = i
                     Next
@@ -166,7 +171,7 @@ Public Class MedidorFps
                             ' Invariant culture parses "16.67" regardless of the locale's decimal
                             ' separator. Zero, negative or unparseable values are skipped, which
                             ' also avoids dividing by zero.
-                            If Double.TryParse(textoMs, NumberStyles.Float, CultureInfo.InvariantCulture, ms) AndAlso ms > 0 Then
+                            If Double.TryParse(textoMs, NumberStyles.Float, CultureInfo.InvariantCulture, ms) AndAlso ms > 0 AndAlso EsDeLaVentanaActiva(campos, indicePid) Then
                                 ' Example: 16.67 ms between presents gives about 60 fps.
                                 Dim fpsMomento As Double = 1000.0 / ms
                                 Dim nombreApp As String = ""
@@ -184,8 +189,9 @@ Public Class MedidorFps
                                         ' a row of 30 give 60*0.7 + 30*0.3 = 51.
                                         _fps = _fps * 0.7 + fpsMomento * 0.3
                                     End If
-                                    ' Rows from every process feed the same average. The name is
-                                    ' that of the latest row that carried one.
+                                    ' Only rows of the active window's process feed the average
+                                    ' (all rows where that can't be asked). The name is that of the
+                                    ' latest row that carried one.
                                     If nombreApp <> "" Then _aplicacion = nombreApp
                                 End SyncLock
                             End If
@@ -196,7 +202,26 @@ Public Class MedidorFps
         Catch ex As Exception
             _error = "Error leyendo CSV: " & ex.Message
         End Try
+        ' PresentMon terminó (solo, a los 60 min, o por un fallo): sin datos y sin medidor, así Iniciar lo vuelve a arrancar.
+        SyncLock _lock
+            _fps = -1.0
+            _aplicacion = ""
+        End SyncLock
+        _activo = False
     End Sub
+
+    ''' <summary>¿La fila es del proceso de la ventana activa? Sin columna ProcessID o sin esa consulta
+    ''' (fuera de Windows) cuenta toda fila.</summary>
+    Private Shared Function EsDeLaVentanaActiva(campos() As String, indicePid As Integer) As Boolean
+        If indicePid < 0 OrElse campos.Length <= indicePid Then Return True
+        Try
+            Dim pid As Integer = 0
+            GetWindowThreadProcessId(GetForegroundWindow(), pid)
+            Return pid = 0 OrElse campos(indicePid).Trim() = pid.ToString()
+        Catch
+            Return True
+        End Try
+    End Function
 
     Public Sub Detener()
         _activo = False

@@ -8,7 +8,7 @@ Public Module ProgramaCoolWordPc
     ''' </summary>
     Private mutexBarra As Mutex = Nothing
 
-    Private Declare Function SetProcessDpiAwarenessContext Lib "user32.dll" (ByVal value As Integer) As Boolean
+    Private Declare Function SetProcessDpiAwarenessContext Lib "user32.dll" (ByVal value As IntPtr) As Boolean
     Private Declare Function SetProcessDPIAware Lib "user32.dll" () As Boolean
 
     ''' <summary>Comprueba si el proceso actual se ejecuta con permisos de administrador.</summary>
@@ -97,7 +97,7 @@ Public Module ProgramaCoolWordPc
         ' En versiones recientes de Windows 10 usa la API moderna; cae a la clásica si no está.
         Try
             ' If the newer API is missing, the call throws and the older one is used instead.
-            SetProcessDpiAwarenessContext(-4)
+            SetProcessDpiAwarenessContext(New IntPtr(-4))
         Catch
             Try
                 SetProcessDPIAware()
@@ -161,6 +161,7 @@ Public Module ProgramaCoolWordPc
             End Try
             ' Liberar mutex antes de cerrar: el proceso elevado es el que va a correr
             mutexBarra.ReleaseMutex()
+            mutexBarra.Close()
             ' This path runs whether or not the elevated launch succeeded.
             Exit Sub
         End If

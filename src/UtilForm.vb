@@ -4,7 +4,7 @@ Public Module UtilForm
     Public Sub CentrarEnPantalla(f As Form)
         Try
             Dim area As Rectangle = Screen.PrimaryScreen.WorkingArea
-            f.Location = New Point(CInt(area.Width / 2 - f.Width / 2), CInt(area.Height / 2 - f.Height / 2))
+            f.Location = New Point(area.X + CInt(area.Width / 2 - f.Width / 2), area.Y + CInt(area.Height / 2 - f.Height / 2))
         Catch ex As Exception
         End Try
     End Sub

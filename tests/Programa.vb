@@ -1,6 +1,7 @@
 Imports System.Drawing
 Imports System.IO
 Imports System.Net.Sockets
+Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports Xunit
 
@@ -71,6 +72,17 @@ Public Class Programa
         If esperarSensores Then Esperar(Function() Log().Contains("SENSORES  CPU="), 40, "la primera lectura de sensores")
         Thread.Sleep(1500)
     End Sub
+
+    ''' <summary>Termina el programa (sin cerrarlo: como un corte) y lo arranca otra vez en la misma carpeta.</summary>
+    Public Sub Reiniciar()
+        proceso.Kill() : proceso.WaitForExit(5000)
+        Iniciar(False)
+    End Sub
+
+    ''' <summary>El id del proceso con ese texto en su línea de órdenes (pgrep -f).</summary>
+    Public Shared Function Pid(lineaDeOrdenes As String) As Integer
+        Return Integer.Parse(Ejecutar("pgrep", "-f """ & lineaDeOrdenes & """").Split(ControlChars.Lf)(0))
+    End Function
 
     Public ReadOnly Property Vivo As Boolean
         Get
@@ -216,6 +228,34 @@ Public Class Programa
         Next
         Return mayor
     End Function
+
+    <DllImport("libX11.so.6")> Private Shared Function XOpenDisplay(nombre As IntPtr) As IntPtr
+    End Function
+    <DllImport("libX11.so.6")> Private Shared Function XInternAtom(pantalla As IntPtr, nombre As String, soloSiExiste As Boolean) As IntPtr
+    End Function
+    <DllImport("libX11.so.6")> Private Shared Function XSendEvent(pantalla As IntPtr, ventana As IntPtr, propagar As Boolean, mascara As IntPtr, evento As Long()) As Integer
+    End Function
+    <DllImport("libX11.so.6")> Private Shared Function XCloseDisplay(pantalla As IntPtr) As Integer
+    End Function
+
+    ''' <summary>Cierra con la X las ventanas con ese nombre: les manda lo que manda el gestor de ventanas
+    ''' (WM_DELETE_WINDOW; bajo Xvfb no hay gestor).</summary>
+    Public Shared Sub CerrarConLaX(titulo As String)
+        Dim pantalla = XOpenDisplay(IntPtr.Zero)
+        For Each id In Ejecutar("xdotool", "search --onlyvisible --name """ & titulo & """").Split(ControlChars.Lf)
+            If id.Trim() = "" Then Continue For
+            ' XClientMessageEvent de 64 bits: type, serial, send_event, display, window, message_type, format, data.
+            Dim evento(23) As Long
+            evento(0) = 33
+            evento(4) = Long.Parse(id)
+            evento(5) = XInternAtom(pantalla, "WM_PROTOCOLS", False).ToInt64()
+            evento(6) = 32
+            evento(7) = XInternAtom(pantalla, "WM_DELETE_WINDOW", False).ToInt64()
+            XSendEvent(pantalla, New IntPtr(evento(4)), False, IntPtr.Zero, evento)
+        Next
+        XCloseDisplay(pantalla)
+        Thread.Sleep(700)
+    End Sub
 
     Public Shared Function EsperarVentana(titulo As String, Optional segundos As Integer = 15) As Rectangle
         Dim r As Rectangle? = Nothing

@@ -43,10 +43,14 @@ Public Class PruebasCuenta
             Programa.Escribir("clave1")
             Programa.Tecla("Return")
             Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=1)"), 10, "la vinculación")
-            Assert.Equal({"ana@ejemplo.example", "clave1"}, File.ReadAllLines(p.Archivo("servidor.dat")))
+            ' La cuenta queda guardada con la clave cifrada, y el arranque siguiente entra solo con ella.
+            Assert.Equal("ana@ejemplo.example", File.ReadAllLines(p.Archivo("servidor.dat"))(0))
+            Assert.DoesNotContain("clave1", File.ReadAllText(p.Archivo("servidor.dat")))
             Assert.StartsWith("1 ", File.ReadAllText(Path.Combine(datos, "pcs.txt")))
             ' "Uss: ana@…" en verde a la derecha de la barra.
             Programa.Esperar(Function() Programa.PixelesEnBarra(Programa.COLOR_VERDE, 0.6, 1) > 20, 5, "el usuario en la barra")
+            p.Reiniciar()
+            Programa.Esperar(Function() p.Log().Split({"SERVIDOR: PC vinculada (id=1)"}, StringSplitOptions.None).Length = 3, 20, "la conexión automática con la clave guardada")
         End Using
     End Sub
 
@@ -72,6 +76,11 @@ Public Class PruebasCuenta
             Dim d = Programa.EsperarVentana("Apagado de emergencia", 10)
             Programa.Clic(d.X + 290, d.Y + 166)   ' Cancelar
             Programa.Esperar(Function() p.Log().Contains("APAGADO cancelado por el usuario"), 5, "la cancelación")
+            ' Cerrar el diálogo con la X también cancela.
+            Encolar("apagar")
+            Programa.EsperarVentana("Apagado de emergencia", 10)
+            Programa.CerrarConLaX("Apagado de emergencia")
+            Programa.Esperar(Function() p.Log().Split({"APAGADO cancelado"}, StringSplitOptions.None).Length = 3, 5, "la segunda cancelación")
             Threading.Thread.Sleep(10000)
             Assert.Single(File.ReadAllLines(p.Apagados))
         End Using
@@ -94,7 +103,8 @@ Public Class PruebasCuenta
             Programa.Tecla("Return")
             Programa.Esperar(Function() p.Log().Contains("SERVIDOR: PC vinculada (id=2)"), 10, "la otra cuenta")
             Assert.Contains("SERVIDOR: cuenta actualizada (beto@ejemplo.example)", p.Log())
-            Assert.Equal({"beto@ejemplo.example", "clave2"}, File.ReadAllLines(p.Archivo("servidor.dat")))
+            Assert.Equal("beto@ejemplo.example", File.ReadAllLines(p.Archivo("servidor.dat"))(0))
+            Assert.DoesNotContain("clave2", File.ReadAllText(p.Archivo("servidor.dat")))
             ' La cuenta anterior ya no consulta sus comandos; la nueva sí.
             Encolar("beep", 1)
             Threading.Thread.Sleep(7000)

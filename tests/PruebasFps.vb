@@ -34,6 +34,9 @@ Public Class PruebasFps
             File.WriteAllLines(p.Archivo("QuadaLin.cfg"), {"verFps=1"})
             p.Iniciar()
             Programa.Esperar(Function() Programa.PixelesEnBarra(Programa.COLOR_ROJO, 0.3, 1) > 20, 10, "FPS 25 en rojo")
+            ' PresentMon termina solo (o falla): la barra deja de mostrar la última medida.
+            Process.GetProcessById(Programa.Pid(p.Archivo("PresentMon.exe"))).Kill()
+            Programa.Esperar(Function() Programa.PixelesEnBarra(Programa.COLOR_ROJO, 0.3, 1) = 0, 10, "FPS sin datos")
         End Using
     End Sub
 

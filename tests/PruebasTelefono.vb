@@ -26,7 +26,14 @@ Public Class PruebasTelefono
     Public Sub ElServidor5057DaUnaLineaYElAnuncioLlegaPorUdp()
         Using udp As New UdpClient(New IPEndPoint(IPAddress.Any, 5056)), p As New Programa()
             p.Iniciar()
-            Using c As New TcpClient("127.0.0.1", 5057), r As New StreamReader(c.GetStream())
+            ' Clientes que se cortan (RST) antes de leer su línea no detienen el servidor.
+            For i = 1 To 20
+                Using ido As New TcpClient("127.0.0.1", 5057)
+                    ido.LingerState = New LingerOption(True, 0)
+                End Using
+            Next
+            Threading.Thread.Sleep(1000)
+            Using c As New TcpClient("127.0.0.1", 5057) With {.ReceiveTimeout = 5000}, r As New StreamReader(c.GetStream())
                 Assert.StartsWith("{""cpu"":null", r.ReadLine())
                 Assert.Null(r.ReadLine())
             End Using
