@@ -24,9 +24,9 @@ Public Class ControlFanAdl
     Private Declare Ansi Function ADL_Adapter_NumberOfAdapters_Get Lib "atiadlxx.dll" (ByRef numAdapters As Integer) As Integer
     Private Declare Ansi Function ADL_Adapter_AdapterInfo_Get Lib "atiadlxx.dll" (ByVal info As IntPtr, ByVal size As Integer) As Integer
     Private Declare Ansi Function ADL_Overdrive5_Temperature_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef temperature As AdlPmActivity) As Integer
-    Private Declare Ansi Function ADL_Overdrive5_FanSpeed_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef fanSpeed As AdlPmFanSpeed) As Integer
-    Private Declare Ansi Function ADL_Overdrive5_FanSpeed_Set Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef fanSpeed As AdlPmFanSpeed) As Integer
-    Private Declare Ansi Function ADL_Overdrive5_FanSpeedInfo_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef info As AdlPmFanSpeedInfo) As Integer
+    Private Declare Ansi Function ADL_Overdrive5_FanSpeed_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef fanSpeed As AdlFanSpeedValue) As Integer
+    Private Declare Ansi Function ADL_Overdrive5_FanSpeed_Set Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef fanSpeed As AdlFanSpeedValue) As Integer
+    Private Declare Ansi Function ADL_Overdrive5_FanSpeedInfo_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer, ByRef info As AdlFanSpeedInfo) As Integer
     Private Declare Ansi Function ADL_Overdrive5_FanSpeedToDefault_Set Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByVal thermalControllerIndex As Integer) As Integer
     Private Declare Ansi Function ADL_Overdrive5_ODParameters_Get Lib "atiadlxx.dll" (ByVal adapterIndex As Integer, ByRef params As IntPtr) As Integer
 
@@ -143,13 +143,13 @@ Public Class ControlFanAdl
         ' -1 means unavailable or a failed read, because 0 is a valid reading.
         If Not Disponible Then Return -1
         Try
-            Dim actividad As New AdlPmFanSpeed()
+            Dim velocidad As New AdlFanSpeedValue()
             ' Each structure passed to the library carries its own byte size, set before the call.
-            actividad.Size = Marshal.SizeOf(GetType(AdlPmFanSpeed))
-            actividad.SpeedType = ADL_SPEED_TYPE_PERCENT
-            Dim resultado As Integer = ADL_Overdrive5_FanSpeed_Get(adapterIndex, ADL_FANSPEED_INDEX, actividad)
+            velocidad.Size = Marshal.SizeOf(GetType(AdlFanSpeedValue))
+            velocidad.SpeedType = ADL_SPEED_TYPE_PERCENT
+            Dim resultado As Integer = ADL_Overdrive5_FanSpeed_Get(adapterIndex, ADL_FANSPEED_INDEX, velocidad)
             If resultado = ADL_OK Then
-                Return actividad.Speed
+                Return velocidad.Speed
             End If
         Catch ex As Exception
         End Try
@@ -159,8 +159,8 @@ Public Class ControlFanAdl
     Public Function LeerRango() As Integer()
         If Not Disponible Then Return New Integer() {0, 100}
         Try
-            Dim info As New AdlPmFanSpeedInfo()
-            info.Size = Marshal.SizeOf(GetType(AdlPmFanSpeedInfo))
+            Dim info As New AdlFanSpeedInfo()
+            info.Size = Marshal.SizeOf(GetType(AdlFanSpeedInfo))
             Dim resultado As Integer = ADL_Overdrive5_FanSpeedInfo_Get(adapterIndex, ADL_FANSPEED_INDEX, info)
             If resultado = ADL_OK Then
                 ' The maximum is kept at 1 or more, so a reported 0 does not turn every request
@@ -184,8 +184,8 @@ Public Class ControlFanAdl
             ' When the range falls back to 100, the value sent equals the percentage.
             Dim rpm As Integer = CInt(Math.Round(Math.Max(0, Math.Min(100, porcentaje)) / 100.0 * maximoRpm))
 
-            Dim fanSpeed As New AdlPmFanSpeed()
-            fanSpeed.Size = Marshal.SizeOf(GetType(AdlPmFanSpeed))
+            Dim fanSpeed As New AdlFanSpeedValue()
+            fanSpeed.Size = Marshal.SizeOf(GetType(AdlFanSpeedValue))
             fanSpeed.SpeedType = ADL_SPEED_TYPE_RPM
             fanSpeed.Speed = rpm
             fanSpeed.Flags = ADL_FLAG_USER_DEFINED_SPEED
@@ -261,7 +261,7 @@ Public Class ControlFanAdl
     End Structure
 
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Ansi)>
-    Private Structure AdlPmFanSpeed
+    Private Structure AdlFanSpeedValue
         Public Size As Integer
         Public SpeedType As Integer
         Public Speed As Integer
@@ -269,7 +269,7 @@ Public Class ControlFanAdl
     End Structure
 
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Ansi)>
-    Private Structure AdlPmFanSpeedInfo
+    Private Structure AdlFanSpeedInfo
         Public Size As Integer
         Public Flags As Integer
         Public MinPercent As Integer

@@ -243,7 +243,7 @@ Partial Public Class CoolWordPc
     Private Sub ColocarAppBarInterno()
         Try
             Dim abActual As APPBARDATA = DatosAppBar()
-            Dim mBottom2 As Boolean = (ubicacion = "Abajo")
+            Dim mBottom As Boolean = (ubicacion = "Abajo")
 
             ' ===== Paso 1: Preguntar a Windows por el espacio de trabajo disponible =====
             ' Le decimos que reserve la barra completa para obtener el area libre restante
@@ -255,7 +255,7 @@ Partial Public Class CoolWordPc
             ' always placed on the primary screen.
             abActual.rc.Left = margenX
             abActual.rc.Right = anchoMon - margenX
-            If mBottom2 Then
+            If mBottom Then
                 abActual.rc.Top = Screen.PrimaryScreen.Bounds.Height - altoBarra
                 abActual.rc.Bottom = Screen.PrimaryScreen.Bounds.Height
             Else
@@ -272,14 +272,14 @@ Partial Public Class CoolWordPc
             ' Windows actualiza abActual.rc con el espacio libre luego de QUERYPOS.
             ' Lo intervenimos para exigirle que la altura siempre sea la de la barra
             If abActual.rc.Bottom - abActual.rc.Top > 0 Then
-                If mBottom2 Then
+                If mBottom Then
                     abActual.rc.Top = abActual.rc.Bottom - altoDeseado
                 Else
                     abActual.rc.Bottom = abActual.rc.Top + altoDeseado
                 End If
             Else
                 ' Correccion de fallback si no hay espacio o la API se pierde
-                If mBottom2 Then
+                If mBottom Then
                     abActual.rc.Top = abActual.rc.Bottom - altoDeseado
                 Else
                     abActual.rc.Bottom = abActual.rc.Top + altoDeseado
@@ -315,12 +315,12 @@ Partial Public Class CoolWordPc
             Me.Height = h
             SetWindowPos(Me.Handle, IntPtr.Zero, x, y, w, h, 24)
 
-            Dim narec As RECT_AB
+            Dim rectReal As RECT_AB
             ' If Windows still reports another rectangle, the placement is applied one more time.
-            If GetWindowRect(Me.Handle, narec) Then
-                If narec.Left <> x OrElse narec.Top <> y _
-                   OrElse narec.Right - narec.Left <> w _
-                   OrElse narec.Bottom - narec.Top <> h Then
+            If GetWindowRect(Me.Handle, rectReal) Then
+                If rectReal.Left <> x OrElse rectReal.Top <> y _
+                   OrElse rectReal.Right - rectReal.Left <> w _
+                   OrElse rectReal.Bottom - rectReal.Top <> h Then
                     SetWindowPos(Me.Handle, IntPtr.Zero, x, y, w, h, 24)
                 End If
             End If
@@ -446,8 +446,8 @@ Partial Public Class CoolWordPc
     Private Sub CargarGif()
         ' GIF animado del cooler
         Try
-            Dim gifCooler1 As String = Path.Combine(Application.StartupPath, "ico\fan.gif")
-            gifCooler = New GifAnimado(gifCooler1)
+            Dim rutaGifCooler As String = Path.Combine(Application.StartupPath, "ico\fan.gif")
+            gifCooler = New GifAnimado(rutaGifCooler)
             ' When fan.gif fails to load, Return also skips loading the connected-user GIF, and
             ' timerGif is never created.
             If gifCooler Is Nothing OrElse Not gifCooler.Cargado Then
@@ -465,8 +465,8 @@ Partial Public Class CoolWordPc
 
         ' GIF que se mostrará si hay usuario conectado
         Try
-            Dim gifUsuario1 As String = Path.Combine(Application.StartupPath, "ico\wifi_conectado.gif")
-            gifUsuario = New GifAnimado(gifUsuario1)
+            Dim rutaGifUsuario As String = Path.Combine(Application.StartupPath, "ico\wifi_conectado.gif")
+            gifUsuario = New GifAnimado(rutaGifUsuario)
             If gifUsuario Is Nothing OrElse Not gifUsuario.Cargado Then
                 gifUsuario = Nothing
             End If

@@ -11,9 +11,9 @@ Partial Public Class CoolWordPc
             Dim valores As String() = New String() {estadoTexto, textoCpu, textoGpu, textoPlaca, textoDiscos, textoCooler}
             Dim anchosBase As Integer() = New Integer(5) {}
 
-            Using fuenteVer As New Font("Segoe UI", 7, FontStyle.Bold),
+            Using fuenteEtiqueta As New Font("Segoe UI", 7, FontStyle.Bold),
         fuenteValBold As New Font("Segoe UI", 9, FontStyle.Bold),
-        fuenteEtiqueta As New Font("Segoe UI", 7, FontStyle.Bold)
+        fuenteVer As New Font("Segoe UI", 7, FontStyle.Bold)
 
                 For i As Integer = 0 To 5
                     Dim ancho As Integer
@@ -23,11 +23,11 @@ Partial Public Class CoolWordPc
                         ancho = CInt(Math.Round(g.MeasureString(valores(0), fuenteValBold).Width)) + 8
                         ' Cell 0 has no label; it holds the state text plus the version, each with
                         ' 8 px of padding.
-                        ancho += CInt(Math.Round(g.MeasureString(VERSION_APP, fuenteEtiqueta).Width)) + 8
+                        ancho += CInt(Math.Round(g.MeasureString(VERSION_APP, fuenteVer).Width)) + 8
                     Else
                         ' Otra cella: padding + largo etiqueta + separador + largo valor + margen aire
                         ancho = 18
-                        ancho += CInt(Math.Round(g.MeasureString(etiquetas(i), fuenteVer).Width)) + 4
+                        ancho += CInt(Math.Round(g.MeasureString(etiquetas(i), fuenteEtiqueta).Width)) + 4
                         ancho += CInt(Math.Round(g.MeasureString(valores(i), fuenteValBold).Width)) + 10
                     End If
 
@@ -83,8 +83,8 @@ Partial Public Class CoolWordPc
                             Dim lado2 As Integer = CInt(lado * 0.62)
                             ' With lado 16, the core is 10 px at an offset of 3 px, and the pins
                             ' are 2 px long at 4, 8 and 12.
-                            Dim yO As Integer = CInt((lado - lado2) / 2)
-                            g.FillRectangle(core, x + yO, y + yO, lado2, lado2)
+                            Dim borde As Integer = CInt((lado - lado2) / 2)
+                            g.FillRectangle(core, x + borde, y + borde, lado2, lado2)
                         End Using
                         Using pata As New Pen(Color.FromArgb(160, COLOR_CELESTE), 1.2F)
                             Dim n As Integer = 3

@@ -435,20 +435,20 @@ Partial Public Class CoolWordPc
             f.Controls.Add(sep)
 
             ' Créditos
-            Dim lbl1 = New Label()
-            lbl1.Text = "Desarrollado por"
-            lbl1.ForeColor = ColorTranslator.FromHtml("#94A3B8")
-            lbl1.AutoSize = True
-            lbl1.Location = New Point(28, 128)
-            f.Controls.Add(lbl1)
+            Dim lblDesarrollado = New Label()
+            lblDesarrollado.Text = "Desarrollado por"
+            lblDesarrollado.ForeColor = ColorTranslator.FromHtml("#94A3B8")
+            lblDesarrollado.AutoSize = True
+            lblDesarrollado.Location = New Point(28, 128)
+            f.Controls.Add(lblDesarrollado)
 
-            Dim lblCompany = New Label()
-            lblCompany.Text = "PELNEVO"
-            lblCompany.Font = New Font("Segoe UI", 13.0!, FontStyle.Bold)
-            lblCompany.ForeColor = ColorTranslator.FromHtml("#38BDF8")
-            lblCompany.AutoSize = True
-            lblCompany.Location = New Point(28, 150)
-            f.Controls.Add(lblCompany)
+            Dim lblEmpresa = New Label()
+            lblEmpresa.Text = "PELNEVO"
+            lblEmpresa.Font = New Font("Segoe UI", 13.0!, FontStyle.Bold)
+            lblEmpresa.ForeColor = ColorTranslator.FromHtml("#38BDF8")
+            lblEmpresa.AutoSize = True
+            lblEmpresa.Location = New Point(28, 150)
+            f.Controls.Add(lblEmpresa)
 
             Dim lblTag = New Label()
             lblTag.Text = "• Desarrollo de software imaginativo •"
@@ -458,20 +458,20 @@ Partial Public Class CoolWordPc
             lblTag.Location = New Point(28, 178)
             f.Controls.Add(lblTag)
 
-            Dim lbl3 = New Label()
-            lbl3.Text = "Ciudad Ejemplo, País Ejemplo"
-            lbl3.ForeColor = ColorTranslator.FromHtml("#E2E8F0")
-            lbl3.AutoSize = True
-            lbl3.Location = New Point(28, 204)
-            f.Controls.Add(lbl3)
+            Dim lblCiudad = New Label()
+            lblCiudad.Text = "Ciudad Ejemplo, País Ejemplo"
+            lblCiudad.ForeColor = ColorTranslator.FromHtml("#E2E8F0")
+            lblCiudad.AutoSize = True
+            lblCiudad.Location = New Point(28, 204)
+            f.Controls.Add(lblCiudad)
 
             ' Contacto
-            Dim lblC1 = New Label()
-            lblC1.Text = "Contacto"
-            lblC1.ForeColor = ColorTranslator.FromHtml("#94A3B8")
-            lblC1.AutoSize = True
-            lblC1.Location = New Point(28, 244)
-            f.Controls.Add(lblC1)
+            Dim lblContacto = New Label()
+            lblContacto.Text = "Contacto"
+            lblContacto.ForeColor = ColorTranslator.FromHtml("#94A3B8")
+            lblContacto.AutoSize = True
+            lblContacto.Location = New Point(28, 244)
+            f.Controls.Add(lblContacto)
 
             Dim lnkMail = New LinkLabel()
             lnkMail.Text = "contacto@soporte.example"
@@ -486,12 +486,12 @@ Partial Public Class CoolWordPc
             f.Controls.Add(lnkMail)
 
             ' Donaciones
-            Dim lblD1 = New Label()
-            lblD1.Text = "¿Te resulta útil? Invitame un café"
-            lblD1.ForeColor = ColorTranslator.FromHtml("#94A3B8")
-            lblD1.AutoSize = True
-            lblD1.Location = New Point(28, 308)
-            f.Controls.Add(lblD1)
+            Dim lblDonar = New Label()
+            lblDonar.Text = "¿Te resulta útil? Invitame un café"
+            lblDonar.ForeColor = ColorTranslator.FromHtml("#94A3B8")
+            lblDonar.AutoSize = True
+            lblDonar.Location = New Point(28, 308)
+            f.Controls.Add(lblDonar)
 
             Dim btnPayPal = New Button()
             btnPayPal.Text = "  Donar con PayPal  "
@@ -503,7 +503,7 @@ Partial Public Class CoolWordPc
             btnPayPal.FlatAppearance.BorderSize = 0
             btnPayPal.Font = New Font("Segoe UI", 9.0!, FontStyle.Bold)
             btnPayPal.Cursor = Cursors.Hand
-            AddHandler btnPayPal.Click, AddressOf OpcionVaso_Click
+            AddHandler btnPayPal.Click, AddressOf BotonPayPal_Click
             f.Controls.Add(btnPayPal)
 
             Dim lnkPal = New LinkLabel()
@@ -514,7 +514,7 @@ Partial Public Class CoolWordPc
             lnkPal.LinkBehavior = LinkBehavior.HoverUnderline
             lnkPal.AutoSize = True
             lnkPal.Location = New Point(220, 346)
-            AddHandler lnkPal.Click, AddressOf OpcionInvitarIA_Click
+            AddHandler lnkPal.Click, AddressOf EnlacePayPal_Click
             f.Controls.Add(lnkPal)
 
             ' MercadoPago
@@ -538,19 +538,19 @@ Partial Public Class CoolWordPc
             f.Controls.Add(lblHint)
 
             ' Botón Cerrar
-            Dim closeB = New Button()
-            closeB.Text = "Cerrar"
-            closeB.Location = New Point(390, 420)
-            closeB.Size = New Size(100, 36)
-            closeB.BackColor = ColorTranslator.FromHtml("#1E293B")
-            closeB.ForeColor = ColorTranslator.FromHtml("#E2E8F0")
-            closeB.FlatStyle = FlatStyle.Flat
-            closeB.FlatAppearance.BorderColor = ColorTranslator.FromHtml("#334155")
-            closeB.DialogResult = System.Windows.Forms.DialogResult.OK
-            f.Controls.Add(closeB)
+            Dim btnCerrar = New Button()
+            btnCerrar.Text = "Cerrar"
+            btnCerrar.Location = New Point(390, 420)
+            btnCerrar.Size = New Size(100, 36)
+            btnCerrar.BackColor = ColorTranslator.FromHtml("#1E293B")
+            btnCerrar.ForeColor = ColorTranslator.FromHtml("#E2E8F0")
+            btnCerrar.FlatStyle = FlatStyle.Flat
+            btnCerrar.FlatAppearance.BorderColor = ColorTranslator.FromHtml("#334155")
+            btnCerrar.DialogResult = System.Windows.Forms.DialogResult.OK
+            f.Controls.Add(btnCerrar)
 
-            f.AcceptButton = closeB
-            f.CancelButton = closeB
+            f.AcceptButton = btnCerrar
+            f.CancelButton = btnCerrar
 
             IconosApp.AplicarIcono(f)
             UtilForm.CentrarEnPantalla(f)

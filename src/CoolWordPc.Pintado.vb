@@ -177,12 +177,12 @@ Partial Public Class CoolWordPc
 
         ' ---- Estado de conexion (usuario + ICONO de celular) ----
         If textoUsuario.Length > 0 Then
-            Using fLolUser As New Font("Segoe UI", 8.5F, FontStyle.Bold)
-                Using bLolUser As New SolidBrush(usuarioColor)
+            Using fUsuario As New Font("Segoe UI", 8.5F, FontStyle.Bold)
+                Using bUsuario As New SolidBrush(usuarioColor)
                     ' Right-side items are laid out leftwards from ancho - 58. Each one subtracts
                     ' its own width and then a gap, in the order user, phone icon, clock, IP.
-                    derX -= CInt(g.MeasureString(textoUsuario, fLolUser).Width)
-                    g.DrawString(textoUsuario, fLolUser, bLolUser, derX, CSng((alto - fLolUser.Height) / 2))
+                    derX -= CInt(g.MeasureString(textoUsuario, fUsuario).Width)
+                    g.DrawString(textoUsuario, fUsuario, bUsuario, derX, CSng((alto - fUsuario.Height) / 2))
                     derX -= 6
                     Dim celularVisible As Boolean = (cliente IsNot Nothing AndAlso cliente.Conectado)
                     ' Icono celular a la izquierda del usuario, centrado en la barra.
@@ -305,9 +305,9 @@ Partial Public Class CoolWordPc
         ' Recorrer desde el final para que las zonas sin contenido visible
         ' no se "coman" el hit-test de las anteriores.
         For i As Integer = 5 To 1 Step -1
-            Dim yIni As Integer = desdeIcono + CInt(anchoSensores * fFrac(i))
-            Dim yFin As Integer = If(i = 5, ancho - reservado, desdeIcono + CInt(anchoSensores * fFrac(Math.Min(5, i + 1))))
-            If x >= yIni - 8 AndAlso x < yFin Then Return i
+            Dim xIni As Integer = desdeIcono + CInt(anchoSensores * fFrac(i))
+            Dim xFin As Integer = If(i = 5, ancho - reservado, desdeIcono + CInt(anchoSensores * fFrac(Math.Min(5, i + 1))))
+            If x >= xIni - 8 AndAlso x < xFin Then Return i
         Next
         ' Zona del reloj (hora + fecha) o IP si caen a la derecha
         If mostrarIp AndAlso textoIp.Length > 0 AndAlso x >= ancho - reservado - 20 Then Return 102
@@ -440,8 +440,8 @@ Partial Public Class CoolWordPc
             ' This assumes the first tray item is a ToolStripMenuItem. A different type throws,
             ' and the catch leaves the menu unchanged.
             If menuTray Is Nothing OrElse menuTray.Items.Count = 0 Then Return
-            Dim miSilmeClip As ToolStripMenuItem = CType(menuTray.Items(0), ToolStripMenuItem)
-            miSilmeClip.Enabled = True
+            Dim itemMostrar As ToolStripMenuItem = CType(menuTray.Items(0), ToolStripMenuItem)
+            itemMostrar.Enabled = True
         Catch ex As Exception
         End Try
     End Sub

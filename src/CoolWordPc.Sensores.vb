@@ -60,9 +60,9 @@ Partial Public Class CoolWordPc
 
             For Each hw As IHardware In computadora.Hardware
                 Try : hw.Update() : Catch ex As Exception : End Try
-                For Each sub1 As IHardware In hw.SubHardware
-                    Try : sub1.Update() : Catch ex As Exception : End Try
-                    For Each s1 As ISensor In sub1.Sensors
+                For Each subHardware As IHardware In hw.SubHardware
+                    Try : subHardware.Update() : Catch ex As Exception : End Try
+                    For Each s1 As ISensor In subHardware.Sensors
                         If s1.SensorType = SensorType.Fan Then
                             If s1.Value.HasValue Then
                                 Dim n = CInt(Math.Round(CDbl(s1.Value.Value)))
@@ -74,7 +74,7 @@ Partial Public Class CoolWordPc
                         End If
                     Next
                     If hw.HardwareType = HardwareType.Motherboard Then
-                        For Each s2 As ISensor In sub1.Sensors
+                        For Each s2 As ISensor In subHardware.Sensors
                             If s2.SensorType = SensorType.Temperature Then
                                 If s2.Value.HasValue Then placas.Add(New String() {s2.Name, CDbl(s2.Value.Value).ToString("0")})
                             End If
@@ -250,8 +250,8 @@ Partial Public Class CoolWordPc
             ' Throttle: the timestamp is updated before the send thread starts, so a failed send
             ' still waits 10 seconds. The field starts at DateTime.MinValue, so the first call
             ' always passes.
-            If (DateTime.Now - s_EnviarAlServidor_ultimoEnvio).TotalSeconds < 10 Then Return
-            s_EnviarAlServidor_ultimoEnvio = DateTime.Now
+            If (DateTime.Now - ultimoEnvioServidor).TotalSeconds < 10 Then Return
+            ultimoEnvioServidor = DateTime.Now
             ' A value of -1 tells the server that a reading is missing.
             Dim tc As String = If(Double.IsNaN(tempCpu), "-1", tempCpu.ToString("0"))
             Dim tg As String = If(Double.IsNaN(tempGpu), "-1", tempGpu.ToString("0"))
@@ -267,7 +267,7 @@ Partial Public Class CoolWordPc
             RegistrarEvento("SERVIDOR envio: " & ex.Message)
         End Try
     End Sub
-    Private s_EnviarAlServidor_ultimoEnvio As DateTime
+    Private ultimoEnvioServidor As DateTime
 
     ' Arranca el cliente hacia el servidor leyendo las credenciales guardadas.
     ' Si no hay credenciales completas, no inicia sesión y muestra la ventana.

@@ -7,13 +7,13 @@ Partial Public Class CoolWordPc
 #Region "CoolWordPC"
 #End Region
 
-#Region "Alerta de permisos"
+#Region "Alerta (parpadeo rojo)"
 
     Private Sub RefrescarBarra_Alerta(s As Object, e As EventArgs)
         If panelBarra IsNot Nothing Then panelBarra.Invalidate()
     End Sub
 
-    Private Sub TimerAlerta_Tick(s2 As Object, e2 As EventArgs)
+    Private Sub TimerAlerta_Tick(sender As Object, e As EventArgs)
         contadorAlerta += 1
         parpadeoRojo = Not parpadeoRojo
         panelBarra.Invalidate()
@@ -112,7 +112,7 @@ Partial Public Class CoolWordPc
         End Try
     End Sub
 
-    Private Sub EnviarLecturaServidor(valor1 As String, valor2 As String, valor3 As String, valor4 As String, valor5 As String)
+    Private Sub EnviarLecturaServidor(cpu As String, gpu As String, placa1 As String, placa3 As String, fan As String)
         Dim discosJson As String
         Dim sb As StringBuilder
         Try
@@ -129,7 +129,7 @@ Partial Public Class CoolWordPc
                 sb.Append("]")
                 discosJson = sb.ToString()
             End If
-            cliente.EnviarLectura(valor1, valor2, valor3, valor4, valor5, discosJson, ObtenerIpLocal())
+            cliente.EnviarLectura(cpu, gpu, placa1, placa3, fan, discosJson, ObtenerIpLocal())
         Catch ex As Exception
         End Try
     End Sub
@@ -166,7 +166,7 @@ Partial Public Class CoolWordPc
         Public Ventana As Form
         Public Confirmado As Boolean
 
-        Public Sub Temporizador_Tick(s2 As Object, e2 As EventArgs)
+        Public Sub Temporizador_Tick(sender As Object, e As EventArgs)
             Segundos -= 1
             Etiqueta.Text = "Apagando en " & CStr(Segundos) & " segundos…"
             If Segundos <= 0 Then
@@ -176,19 +176,19 @@ Partial Public Class CoolWordPc
             End If
         End Sub
 
-        Public Sub BotonApagar_Click(s2 As Object, e2 As EventArgs)
+        Public Sub BotonApagar_Click(sender As Object, e As EventArgs)
             Temporizador.Stop()
             Confirmado = True
             Ventana.Close()
         End Sub
 
-        Public Sub BotonCancelar_Click(s2 As Object, e2 As EventArgs)
+        Public Sub BotonCancelar_Click(sender As Object, e As EventArgs)
             Temporizador.Stop()
             Confirmado = False
             Ventana.Close()
         End Sub
 
-        Public Sub Ventana_FormClosing(s2 As Object, e2 As FormClosingEventArgs)
+        Public Sub Ventana_FormClosing(sender As Object, e As FormClosingEventArgs)
             Temporizador.Stop()
             Temporizador.Dispose()
         End Sub
@@ -211,7 +211,7 @@ Partial Public Class CoolWordPc
 #End Region
 
 #Region "Donaciones"
-    Private Sub OpcionVaso_Click(s As Object, e As EventArgs)
+    Private Sub BotonPayPal_Click(s As Object, e As EventArgs)
         Try
             Dim psi As New ProcessStartInfo("https://paypal.me/donacionesejemplo") With {
                 .UseShellExecute = True
@@ -223,8 +223,8 @@ Partial Public Class CoolWordPc
     End Sub
 #End Region
 
-#Region "Invitación"
-    Private Sub OpcionInvitarIA_Click(s As Object, e As EventArgs)
+#Region "Enlace de PayPal"
+    Private Sub EnlacePayPal_Click(s As Object, e As EventArgs)
         Try
             Dim psi As New ProcessStartInfo("https://paypal.me/donacionesejemplo") With {
                 .UseShellExecute = True
