@@ -441,7 +441,7 @@ Public Class ClienteServidor
                     bw.Write(16)
                     bw.Write(Convert.ToInt16(1))
                     bw.Write(Convert.ToInt16(1))
-                    bw.Write(22050)
+                    bw.Write(sampleRate)
                     bw.Write(44100)
                     bw.Write(Convert.ToInt16(2))
                     bw.Write(Convert.ToInt16(16))

@@ -20,8 +20,8 @@ Partial Public Class CoolWordPc
             f.ShowInTaskbar = False
             ' TopMost so the dialog is not hidden under the bar.
             f.TopMost = True
-            f.BackColor = Color.FromArgb(15, 23, 42)
-            f.ForeColor = Color.FromArgb(226, 232, 240)
+            f.BackColor = COLOR_FONDO
+            f.ForeColor = COLOR_TEXTO
             f.Font = New Font("Segoe UI", 9)
 
             Dim pregunta As New Label
@@ -34,7 +34,7 @@ Partial Public Class CoolWordPc
 
             Dim detalle As New Label
             detalle.Text = "La barra dejará de mostrar los sensores."
-            detalle.ForeColor = Color.FromArgb(148, 163, 184)
+            detalle.ForeColor = COLOR_SUAVE
             detalle.AutoSize = True
             detalle.Location = New Point(24, 62)
             f.Controls.Add(detalle)
@@ -44,7 +44,7 @@ Partial Public Class CoolWordPc
             si.DialogResult = DialogResult.Yes
             si.Location = New Point(140, 100)
             si.Size = New Size(100, 36)
-            si.BackColor = Color.FromArgb(248, 113, 113)
+            si.BackColor = COLOR_ROJO
             si.ForeColor = Color.FromArgb(8, 16, 31)
             si.FlatStyle = FlatStyle.Flat
             si.FlatAppearance.BorderSize = 0
@@ -57,7 +57,7 @@ Partial Public Class CoolWordPc
             no.Location = New Point(248, 100)
             no.Size = New Size(100, 36)
             no.BackColor = Color.FromArgb(30, 41, 59)
-            no.ForeColor = Color.FromArgb(226, 232, 240)
+            no.ForeColor = COLOR_TEXTO
             no.FlatStyle = FlatStyle.Flat
             no.FlatAppearance.BorderColor = Color.FromArgb(51, 65, 85)
             f.Controls.Add(no)
@@ -365,7 +365,7 @@ Partial Public Class CoolWordPc
         MyBase.OnLoad(e)
         Try
             'DPI por monitor: evita que Windows escale la ventana y asi se coloca pixel-perfect.
-            SetProcessDpiAwarenessContext(New IntPtr(-4))
+            SetProcessDpiAwarenessContext(New IntPtr(DPI_AWARENESS_CONTEXT_PER_MONITOR_AWARE_V2))
         Catch ex As Exception
         End Try
     End Sub
@@ -377,7 +377,7 @@ Partial Public Class CoolWordPc
                 'wParam = 1 (ABN_POSCHANGED): cambió el espacio de trabajo.
                 'Anti-bucle: si acabamos de posicionar hace menos de 1.5s, ignoramos
                 'el rebote para que no se mueva ni una vez más.
-                If m.WParam.ToInt32() = 1 Then
+                If m.WParam.ToInt32() = ABN_POSCHANGED Then
                     Dim ahora As Long = Environment.TickCount
                     ' Environment.TickCount is in milliseconds, so this is a 1.5 s window counted
                     ' from the last placement stamp.

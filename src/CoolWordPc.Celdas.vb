@@ -114,7 +114,7 @@ Partial Public Class CoolWordPc
                         Using board As New SolidBrush(Color.FromArgb(180, COLOR_TEXTO))
                             g.FillRectangle(board, x, y + CInt(lado * 0.1), lado, CInt(lado * 0.8))
                         End Using
-                        Using socket As New SolidBrush(Color.FromArgb(160, 15, 23, 42))
+                        Using socket As New SolidBrush(Color.FromArgb(160, COLOR_FONDO))
                             g.FillRectangle(socket, x + CInt(lado * 0.12), y + CInt(lado * 0.22), CInt(lado * 0.28), CInt(lado * 0.28))
                             g.FillRectangle(socket, x + CInt(lado * 0.55), y + CInt(lado * 0.3), CInt(lado * 0.3), CInt(lado * 0.14))
                             g.FillRectangle(socket, x + CInt(lado * 0.12), y + CInt(lado * 0.62), CInt(lado * 0.72), CInt(lado * 0.12))
@@ -124,7 +124,7 @@ Partial Public Class CoolWordPc
                         Using disco As New SolidBrush(Color.FromArgb(190, COLOR_FRIO))
                             g.FillRectangle(disco, x, y + CInt(lado * 0.14), lado, CInt(lado * 0.7))
                         End Using
-                        Using linea As New Pen(Color.FromArgb(200, 15, 23, 42), 1.0F)
+                        Using linea As New Pen(Color.FromArgb(200, COLOR_FONDO), 1.0F)
                             g.DrawLine(linea, x + CInt(lado * 0.08), y + CInt(lado * 0.32), x + CInt(lado * 0.92), y + CInt(lado * 0.32))
                             g.DrawLine(linea, x + CInt(lado * 0.08), y + CInt(lado * 0.5), x + CInt(lado * 0.92), y + CInt(lado * 0.5))
                             g.DrawLine(linea, x + CInt(lado * 0.08), y + CInt(lado * 0.68), x + CInt(lado * 0.5), y + CInt(lado * 0.68))
@@ -161,12 +161,13 @@ Partial Public Class CoolWordPc
             If Me.IsDisposed Then Return
             If Not HayFullscreen() Then
                 If Not Me.TopMost Then Me.TopMost = True
-                ' &H13 keeps the size and position and does not activate the window, so only the
-                ' z-order changes; the call re-raises the bar even when TopMost was already set.
-                SetWindowPos(Me.Handle, HWND_TOPMOST, 0, 0, 0, 0, &H13)
+                ' NOSIZE, NOMOVE and NOACTIVATE keep the size and position and do not activate the
+                ' window, so only the z-order changes; the call re-raises the bar even when TopMost
+                ' was already set.
+                SetWindowPos(Me.Handle, HWND_TOPMOST, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE)
             Else
                 If Me.TopMost Then Me.TopMost = False
-                SetWindowPos(Me.Handle, HWND_NOTOPMOST, 0, 0, 0, 0, &H13)
+                SetWindowPos(Me.Handle, HWND_NOTOPMOST, 0, 0, 0, 0, SWP_NOSIZE Or SWP_NOMOVE Or SWP_NOACTIVATE)
             End If
         Catch ex As Exception
         End Try

@@ -379,8 +379,8 @@ Partial Public Class CoolWordPc
                 .MaximizeBox = False
                 .MinimizeBox = False
                 .ShowInTaskbar = False
-                .BackColor = ColorTranslator.FromHtml("#0F172A")
-                .ForeColor = ColorTranslator.FromHtml("#E2E8F0")
+                .BackColor = COLOR_FONDO
+                .ForeColor = COLOR_TEXTO
                 .Font = New Font("Segoe UI", 9.0!)
             End With
 
@@ -437,7 +437,7 @@ Partial Public Class CoolWordPc
             ' Créditos
             Dim lblDesarrollado = New Label()
             lblDesarrollado.Text = "Desarrollado por"
-            lblDesarrollado.ForeColor = ColorTranslator.FromHtml("#94A3B8")
+            lblDesarrollado.ForeColor = COLOR_SUAVE
             lblDesarrollado.AutoSize = True
             lblDesarrollado.Location = New Point(28, 128)
             f.Controls.Add(lblDesarrollado)
@@ -445,7 +445,7 @@ Partial Public Class CoolWordPc
             Dim lblEmpresa = New Label()
             lblEmpresa.Text = "PELNEVO"
             lblEmpresa.Font = New Font("Segoe UI", 13.0!, FontStyle.Bold)
-            lblEmpresa.ForeColor = ColorTranslator.FromHtml("#38BDF8")
+            lblEmpresa.ForeColor = COLOR_CELESTE
             lblEmpresa.AutoSize = True
             lblEmpresa.Location = New Point(28, 150)
             f.Controls.Add(lblEmpresa)
@@ -460,7 +460,7 @@ Partial Public Class CoolWordPc
 
             Dim lblCiudad = New Label()
             lblCiudad.Text = "Ciudad Ejemplo, País Ejemplo"
-            lblCiudad.ForeColor = ColorTranslator.FromHtml("#E2E8F0")
+            lblCiudad.ForeColor = COLOR_TEXTO
             lblCiudad.AutoSize = True
             lblCiudad.Location = New Point(28, 204)
             f.Controls.Add(lblCiudad)
@@ -468,7 +468,7 @@ Partial Public Class CoolWordPc
             ' Contacto
             Dim lblContacto = New Label()
             lblContacto.Text = "Contacto"
-            lblContacto.ForeColor = ColorTranslator.FromHtml("#94A3B8")
+            lblContacto.ForeColor = COLOR_SUAVE
             lblContacto.AutoSize = True
             lblContacto.Location = New Point(28, 244)
             f.Controls.Add(lblContacto)
@@ -476,9 +476,9 @@ Partial Public Class CoolWordPc
             Dim lnkMail = New LinkLabel()
             lnkMail.Text = "contacto@soporte.example"
             lnkMail.Font = New Font("Segoe UI", 9.0!, FontStyle.Bold)
-            lnkMail.LinkColor = ColorTranslator.FromHtml("#38BDF8")
+            lnkMail.LinkColor = COLOR_CELESTE
             lnkMail.ActiveLinkColor = COLOR_AMARILLO
-            lnkMail.VisitedLinkColor = ColorTranslator.FromHtml("#38BDF8")
+            lnkMail.VisitedLinkColor = COLOR_CELESTE
             lnkMail.LinkBehavior = LinkBehavior.HoverUnderline
             lnkMail.AutoSize = True
             lnkMail.Location = New Point(28, 266)
@@ -488,7 +488,7 @@ Partial Public Class CoolWordPc
             ' Donaciones
             Dim lblDonar = New Label()
             lblDonar.Text = "¿Te resulta útil? Invitame un café"
-            lblDonar.ForeColor = ColorTranslator.FromHtml("#94A3B8")
+            lblDonar.ForeColor = COLOR_SUAVE
             lblDonar.AutoSize = True
             lblDonar.Location = New Point(28, 308)
             f.Controls.Add(lblDonar)
@@ -508,9 +508,9 @@ Partial Public Class CoolWordPc
 
             Dim lnkPal = New LinkLabel()
             lnkPal.Text = "paypal.me/usuarioejemplo"
-            lnkPal.LinkColor = ColorTranslator.FromHtml("#38BDF8")
+            lnkPal.LinkColor = COLOR_CELESTE
             lnkPal.ActiveLinkColor = COLOR_AMARILLO
-            lnkPal.VisitedLinkColor = ColorTranslator.FromHtml("#38BDF8")
+            lnkPal.VisitedLinkColor = COLOR_CELESTE
             lnkPal.LinkBehavior = LinkBehavior.HoverUnderline
             lnkPal.AutoSize = True
             lnkPal.Location = New Point(220, 346)
@@ -543,7 +543,7 @@ Partial Public Class CoolWordPc
             btnCerrar.Location = New Point(390, 420)
             btnCerrar.Size = New Size(100, 36)
             btnCerrar.BackColor = ColorTranslator.FromHtml("#1E293B")
-            btnCerrar.ForeColor = ColorTranslator.FromHtml("#E2E8F0")
+            btnCerrar.ForeColor = COLOR_TEXTO
             btnCerrar.FlatStyle = FlatStyle.Flat
             btnCerrar.FlatAppearance.BorderColor = ColorTranslator.FromHtml("#334155")
             btnCerrar.DialogResult = System.Windows.Forms.DialogResult.OK

@@ -33,7 +33,7 @@ Partial Public Class CoolWordPc
         g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
         ' ---- distribución en zonas ----
-        Dim x As Integer = SEGUNDOS_APAGADO
+        Dim x As Integer = 10
         Dim margenIzq As Integer = x
         Dim anchoIcono As Integer = 0
 
@@ -187,7 +187,7 @@ Partial Public Class CoolWordPc
                     Dim celularVisible As Boolean = (cliente IsNot Nothing AndAlso cliente.Conectado)
                     ' Icono celular a la izquierda del usuario, centrado en la barra.
                     Dim celHeight As Integer = Math.Min(16, alto - 8)
-                    If celHeight < SEGUNDOS_APAGADO Then celHeight = 12
+                    If celHeight < 10 Then celHeight = 12
                     Dim celY As Integer = CInt((alto - celHeight) / 2)
                     ' The animated phone is shown only while the client reports a connection.
                     ' Otherwise a cross in the connection colour takes its place.
@@ -244,7 +244,7 @@ Partial Public Class CoolWordPc
         ' ---- Botón cerrar ----
         Using bBtn As New SolidBrush(COLOR_SUAVE)
             Using fGlifo As New Font("Segoe UI", 10.0F, FontStyle.Bold)
-                g.DrawString("✕", fGlifo, bBtn, ancho - WM_SETTINGCHANGE, CSng((alto - fGlifo.Height) / 2))
+                g.DrawString("✕", fGlifo, bBtn, ancho - 26, CSng((alto - fGlifo.Height) / 2))
                 ' Both glyphs fall inside the hit areas used by ClicBarra and ZonaEn: the
                 ' rightmost 30 px close, the next 28 px minimise.
                 g.DrawString("—", fGlifo, bBtn, ancho - 50, CSng((alto - fGlifo.Height) / 2))
@@ -283,7 +283,7 @@ Partial Public Class CoolWordPc
         If x >= ancho - 30 Then Return 100
         If x >= ancho - 58 Then Return 101
         ' Zona del icono/GIF → zona 0 (fondo).
-        Dim margenIzq As Integer = SEGUNDOS_APAGADO
+        Dim margenIzq As Integer = 10
         Dim altoIcono As Integer = Math.Max(12, Math.Min(16, alto - 22))
         Dim desdeIcono As Integer = margenIzq
         ' Math.Max(30, altoIcono) is always 30 because altoIcono is at most 16. The icon zone is

@@ -276,28 +276,28 @@ Partial Public Class CoolWordPc
         dlg.MinimizeBox = False
         dlg.TopMost = True
         dlg.ShowInTaskbar = False
-        dlg.BackColor = Color.FromArgb(15, 23, 42)
-        dlg.ForeColor = Color.FromArgb(226, 232, 240)
+        dlg.BackColor = COLOR_FONDO
+        dlg.ForeColor = COLOR_TEXTO
         dlg.Font = New Font("Segoe UI", 9.0F)
 
         Dim lblTitulo As New Label()
         lblTitulo.Text = "⚠  APAGADO DE EMERGENCIA"
         lblTitulo.Font = New Font("Segoe UI", 13.0F, FontStyle.Bold)
-        lblTitulo.ForeColor = Color.FromArgb(248, 113, 113)
+        lblTitulo.ForeColor = COLOR_ROJO
         lblTitulo.AutoSize = True
         lblTitulo.Location = New Point(22, 18)
         dlg.Controls.Add(lblTitulo)
 
         Dim lblDesc As New Label()
         lblDesc.Text = "El teléfono solicitó apagar el equipo."
-        lblDesc.ForeColor = Color.FromArgb(226, 232, 240)
+        lblDesc.ForeColor = COLOR_TEXTO
         lblDesc.AutoSize = True
         lblDesc.Location = New Point(22, 56)
         dlg.Controls.Add(lblDesc)
 
         Dim lblAviso As New Label()
         lblAviso.Text = "Se cerrarán todos los programas sin guardar."
-        lblAviso.ForeColor = Color.FromArgb(148, 163, 184)
+        lblAviso.ForeColor = COLOR_SUAVE
         lblAviso.AutoSize = True
         lblAviso.Location = New Point(22, 78)
         dlg.Controls.Add(lblAviso)
@@ -306,7 +306,7 @@ Partial Public Class CoolWordPc
         Dim lblCuenta As New Label()
         lblCuenta.Text = "Apagando en " & SEGUNDOS_APAGADO & " segundos…"
         lblCuenta.Font = New Font("Segoe UI", 11.0F, FontStyle.Bold)
-        lblCuenta.ForeColor = Color.FromArgb(250, 204, 21)
+        lblCuenta.ForeColor = COLOR_AMARILLO
         lblCuenta.AutoSize = True
         lblCuenta.Location = New Point(22, 108)
         dlg.Controls.Add(lblCuenta)
@@ -330,7 +330,7 @@ Partial Public Class CoolWordPc
         btnNow.Text = "Apagar ahora"
         btnNow.Location = New Point(78, 148)
         btnNow.Size = New Size(140, 38)
-        btnNow.BackColor = Color.FromArgb(248, 113, 113)
+        btnNow.BackColor = COLOR_ROJO
         btnNow.ForeColor = Color.FromArgb(8, 16, 31)
         btnNow.FlatStyle = FlatStyle.Flat
         btnNow.FlatAppearance.BorderSize = 0
@@ -349,7 +349,7 @@ Partial Public Class CoolWordPc
         btnCancel.Location = New Point(228, 148)
         btnCancel.Size = New Size(130, 38)
         btnCancel.BackColor = Color.FromArgb(30, 41, 59)
-        btnCancel.ForeColor = Color.FromArgb(226, 232, 240)
+        btnCancel.ForeColor = COLOR_TEXTO
         btnCancel.FlatStyle = FlatStyle.Flat
         btnCancel.FlatAppearance.BorderColor = Color.FromArgb(51, 65, 85)
         AddHandler btnCancel.Click,

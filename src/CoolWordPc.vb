@@ -322,8 +322,8 @@ Partial Public Class CoolWordPc
             End Try
 
             menuTray = New ContextMenuStrip()
-            menuTray.BackColor = Color.FromArgb(15, 23, 42)
-            menuTray.ForeColor = Color.FromArgb(226, 232, 240)
+            menuTray.BackColor = COLOR_FONDO
+            menuTray.ForeColor = COLOR_TEXTO
             menuTray.Renderer = New RenderizadorOscuro()
 
             Dim itemMostrar As New ToolStripMenuItem("Mostrar barra")
@@ -478,7 +478,7 @@ Partial Public Class CoolWordPc
 
     Private Sub CrearMenu()
         menuContextual = New ContextMenuStrip()
-        menuContextual.BackColor = Color.FromArgb(15, 23, 42)
+        menuContextual.BackColor = COLOR_FONDO
         menuContextual.ForeColor = COLOR_TEXTO
         menuContextual.Font = New Font("Segoe UI", 10.0F)
         menuContextual.ShowImageMargin = False

@@ -445,7 +445,7 @@ Public Class FormEstadisticas
         With lblMinVal
             .Text = If(min_ < 0, "—", Math.Round(min_).ToString("0") & "°")
             .Font = New Font("Segoe UI", 14, FontStyle.Bold)
-            .ForeColor = Color.FromArgb(74, 222, 128)
+            .ForeColor = C_VERDE
             .AutoSize = True
             .Location = New Point(105, 24)
         End With
@@ -588,7 +588,7 @@ Public Class FormEstadisticas
         With lblMinVal
             .Text = If(min_ < 0, "—", Math.Round(min_).ToString("0") & " RPM")
             .Font = New Font("Segoe UI", 14, FontStyle.Bold)
-            .ForeColor = Color.FromArgb(74, 222, 128)
+            .ForeColor = C_VERDE
             .AutoSize = True
             .Location = New Point(150, 24)
         End With
