@@ -265,8 +265,7 @@ Public Class ClienteServidor
                 Return resultado
             End If
             Dim totalArr = 0
-            For Each elem In enumerable
-                Dim cmd = elem
+            For Each cmd In enumerable
                 totalArr += 1
                 Dim ch = TryCast(cmd, Dictionary(Of String, Object))
                 If ch IsNot Nothing AndAlso ch.ContainsKey("tipo") Then
@@ -557,9 +556,8 @@ Public Class ClienteServidor
         Next
         Dim sufijo = (hash And 65535UL).ToString("x4")
         Dim maxLen = 20
-        Dim base = limpio
-        If base.Length > maxLen Then base = base.Substring(0, maxLen)
-        Return base & "_" & sufijo
+        If limpio.Length > maxLen Then limpio = limpio.Substring(0, maxLen)
+        Return limpio & "_" & sufijo
     End Function
 
     ''' <summary>

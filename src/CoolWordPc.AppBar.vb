@@ -4,9 +4,6 @@ Imports System.IO
 Partial Public Class CoolWordPc
     Inherits Form
 
-    'medidor de FPS
-    Private medidor As MedidorFps
-
     'Confirmación antes de cerrar.
     Private Function MostrarConfirmacionCierre() As DialogResult
         Using f As New Form
@@ -298,11 +295,9 @@ Partial Public Class CoolWordPc
 
             ' ===== Paso 3: Posicionar nuestra ventana visual físicamente =====
             ' Usamos los valores confirmados por la API y aplicamos el ancho porcentual.
-            Dim pctF As Double = Math.Max(0.4, Math.Min(1.0, anchoPorcentaje / 100.0))
-            Dim margenXf As Integer = CInt(Math.Round(anchoMon * (1.0 - pctF) / 2.0))
-            Dim x As Integer = margenXf
+            Dim x As Integer = margenX
             Dim y As Integer = abActual.rc.Top
-            Dim w As Integer = anchoMon - (margenXf * 2)
+            Dim w As Integer = anchoMon - (margenX * 2)
             Dim h As Integer = abActual.rc.Bottom - abActual.rc.Top
 
             ' MinimumSize is cleared so the form is not held at an earlier minimum when the bar
@@ -655,10 +650,10 @@ Partial Public Class CoolWordPc
     Private Function Aclarar(ByVal c As Color, ByVal pct As Integer) As Color
         ' pct is an absolute amount per channel, not a percentage, and each channel is clamped to
         ' 0..255 while alpha is kept. For example (200,100,50) with 70 gives (255,170,120).
-        Return Color.FromArgb(CInt(c.A), Math.Min(255, c.R + pct), Math.Min(255, c.G + pct), Math.Min(255, c.B + pct))
+        Return Color.FromArgb(c.A, Math.Min(255, c.R + pct), Math.Min(255, c.G + pct), Math.Min(255, c.B + pct))
     End Function
     Private Function Oscurecer(ByVal c As Color, ByVal pct As Integer) As Color
-        Return Color.FromArgb(CInt(c.A), Math.Max(0, c.R - pct), Math.Max(0, c.G - pct), Math.Max(0, c.B - pct))
+        Return Color.FromArgb(c.A, Math.Max(0, c.R - pct), Math.Max(0, c.G - pct), Math.Max(0, c.B - pct))
     End Function
 
 End Class

@@ -1,8 +1,8 @@
 Partial Public Class CoolWordPc
     Inherits Form
 
-#Region "Metodo modular (encapuladas)"
-    ' Metodo modular: calcolare le larghezze e le posizioni delle celle
+#Region "Celdas e iconos"
+    ' Calcula los anchos y las posiciones de las celdas
     Private Sub CalcularColumnas(g As Graphics, util As Integer, margen As Integer, ByRef fx As Single(), ByRef fw As Single())
         Try
             ' Index i in both arrays describes the same cell, so the two arrays must keep six
@@ -19,13 +19,13 @@ Partial Public Class CoolWordPc
                     Dim ancho As Integer
 
                     If i = 0 Then
-                        ' Primo quadratino: stato + versíón
+                        ' Primera celda: estado + versión
                         ancho = CInt(Math.Round(g.MeasureString(valores(0), fuenteValBold).Width)) + 8
                         ' Cell 0 has no label; it holds the state text plus the version, each with
                         ' 8 px of padding.
                         ancho += CInt(Math.Round(g.MeasureString(VERSION_APP, fuenteVer).Width)) + 8
                     Else
-                        ' Otra cella: padding + largo etiqueta + separador + largo valor + margen aire
+                        ' Otra celda: relleno + largo etiqueta + separador + largo valor + margen
                         ancho = 18
                         ancho += CInt(Math.Round(g.MeasureString(etiquetas(i), fuenteEtiqueta).Width)) + 4
                         ancho += CInt(Math.Round(g.MeasureString(valores(i), fuenteValBold).Width)) + 10
@@ -63,14 +63,14 @@ Partial Public Class CoolWordPc
             Next
 
         Catch ex As Exception
-            ' backup: proporzioni fisse
+            ' respaldo: proporciones fijas
             fx = New Single() {0.0F, 0.16F, 0.31F, 0.42F, 0.58F, 0.8F}
             ' The fallback cells are contiguous, with each fx plus fw giving the next fx, and they
             ' end at 0.93 of the width.
             fw = New Single() {0.16F, 0.15F, 0.11F, 0.16F, 0.22F, 0.13F}
         End Try
     End Sub
-    ' Forma modular: icona disegnado (tipo: 1=cpu,2=gpu,3=placa,4=discos,5=fan)
+    ' Icono dibujado de cada celda (tipo: 1=cpu,2=gpu,3=placa,4=discos,5=fan)
     Private Sub DibujarIcono(g As Graphics, tipo As Integer, x As Integer, y As Integer, lado As Integer, color As Color)
         Using bg As New SolidBrush(Color.FromArgb(150, COLOR_SUAVE))
             Try
@@ -110,7 +110,7 @@ Partial Public Class CoolWordPc
                             g.DrawLine(aro, x + CInt(lado * 0.15), y + CInt(lado * 0.78), x + CInt(lado * 0.85), y + CInt(lado * 0.78))
                         End Using
 
-                    Case 3 ' BOARD
+                    Case 3 ' PLACA
                         Using board As New SolidBrush(Color.FromArgb(180, COLOR_TEXTO))
                             g.FillRectangle(board, x, y + CInt(lado * 0.1), lado, CInt(lado * 0.8))
                         End Using
@@ -130,7 +130,7 @@ Partial Public Class CoolWordPc
                             g.DrawLine(linea, x + CInt(lado * 0.08), y + CInt(lado * 0.68), x + CInt(lado * 0.5), y + CInt(lado * 0.68))
                         End Using
 
-                    Case 5 ' VENTOLA
+                    Case 5 ' VENTILADOR
                         Dim cx As Single = CSng(x + lado / 2)
                         Dim cy As Single = CSng(y + lado / 2)
                         ' Half a pixel less than half the side keeps the blade ends inside the

@@ -7,26 +7,6 @@ Imports System.Web.Script.Serialization
 Partial Public Class CoolWordPc
     Inherits System.Windows.Forms.Form
 
-    ' Visual y versión compartida:
-
-    ' Auto-update: consulta periódica al servidor (silenciosa, diferida).
-
-    ' Medidor de FPS (presentmon.exe por cada juego).
-
-    ' Timer para mantener la TopMost de la barra (otras apps pueden tirarla atrás)
-    ' Solo bandeja:
-
-
-    ' appbar (reserva de espacio): para que la barra separe las ventanas
-    ' alto de la barra (lo recalcula ColocarAppBar)
-    ' activación
-    ' servidor local:
-    ' alto de la barra elegido a mano (0 = automático).
-    ' ancho de la barra como % de la pantalla
-    ' Nombre de esta PC (hostname).
-    ' Si está marcada, al cerrar la X la app se queda en la bandeja sin pedir confirmación.
-    ' ruta del registro (log) de diagnóstico
-
     Private Sub ChequearActualizacionSilenciosa()
         Try
             If actualizacionAvisada Then Exit Sub

@@ -288,8 +288,8 @@ Partial Public Class CoolWordPc
                 End Try
             End If
             If email = "" OrElse pass = "" Then
-                ' The window is queued on the UI thread. The BeginInvoke result is discarded.
-                Dim sinUso As Boolean = Me.BeginInvoke(New Action(AddressOf ConfigurarCuentaServidor)) IsNot Nothing
+                ' The window is queued on the UI thread.
+                Me.BeginInvoke(New Action(AddressOf ConfigurarCuentaServidor))
                 Return
             End If
             Dim hilo As New Threading.Thread(Sub() IniciarSesionGuardada(email, pass))

@@ -4,9 +4,6 @@ Imports System.Text
 Partial Public Class CoolWordPc
     Inherits Form
 
-#Region "CoolWordPC"
-#End Region
-
 #Region "Alerta (parpadeo rojo)"
 
     Private Sub RefrescarBarra_Alerta(s As Object, e As EventArgs)

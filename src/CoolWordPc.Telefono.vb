@@ -190,24 +190,20 @@ Partial Public Class CoolWordPc
                 "Media\Alarm01.wav")
 
         If Not System.IO.File.Exists(rutaWav) Then
-            For i = 1 To 1
-                Try
-                    Console.Beep(1800, 300)
-                    Threading.Thread.Sleep(150)
-                Catch
-                End Try
-            Next
+            Try
+                Console.Beep(1800, 300)
+                Threading.Thread.Sleep(150)
+            Catch
+            End Try
             Return
         End If
 
-        For i = 1 To 1
-            Try
-                Using reproductor As New System.Media.SoundPlayer(rutaWav)
-                    reproductor.PlaySync()
-                End Using
-            Catch
-            End Try
-        Next
+        Try
+            Using reproductor As New System.Media.SoundPlayer(rutaWav)
+                reproductor.PlaySync()
+            End Using
+        Catch
+        End Try
     End Sub
 
     Private Sub ParpadearAlerta(veces As Integer)

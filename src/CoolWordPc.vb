@@ -27,6 +27,7 @@ Partial Public Class CoolWordPc
     Private textoDiscos As String = "—"
     Private textoCooler As String = "—"
     Private estadoTexto As String = NOMBRE_REGISTRO
+    ' Visual y versión compartida:
     Private Const VERSION_APP As String = "3.6"
     Private Shared COLOR_AMARILLO As Color = Color.FromArgb(250, 204, 21)
     Private Shared COLOR_CELESTE As Color = Color.FromArgb(56, 189, 248)
@@ -59,17 +60,20 @@ Partial Public Class CoolWordPc
     Private textoUsuario As String = ""
     Private usuarioColor As Color = Color.FromArgb(51, 65, 85)
     Private mostrarFps As Boolean = False
+    ' Auto-update: consulta periódica al servidor (silenciosa, diferida).
     Private Const VERSION_JSON_URL As String = "/descargas/version.json"
     ''' <summary>
     ''' MinValue means no update check has run yet.
     ''' </summary>
     Private ultimaVerificacion As DateTime = DateTime.MinValue
     Private actualizacionAvisada As Boolean = False
+    ' Medidor de FPS (presentmon.exe por cada juego).
     Private medidorFps As MedidorFps = Nothing
     Private textoFps As String = ""
     Private fpsColor As Color = COLOR_SUAVE
     Private textoIp As String = ""
     Private timerReloj As Timer
+    ' Timer para mantener la TopMost de la barra (otras apps pueden tirarla atrás)
     Private timerTopMost As Timer
     Private gifCooler As GifAnimado
     Private gifUsuario As GifAnimado
@@ -77,6 +81,7 @@ Partial Public Class CoolWordPc
     Private timerGif As Timer
     Private tray As NotifyIcon
     Private menuTray As ContextMenuStrip
+    ' Solo bandeja:
     Private soloBandeja As Boolean = False    ' true cuando está oculta, solo en la bandeja
     Private iniciarSoloBandeja As Boolean = False
     Private rutaConfig As String = IO.Path.Combine(Application.StartupPath, "QuadaLin.cfg") ' archivo de configuración
@@ -121,17 +126,21 @@ Partial Public Class CoolWordPc
     ''' pointer to it; a collected delegate would make the hook call into freed memory.
     ''' </summary>
     Private _hookProc As WinEventDelegate
+    ' appbar (reserva de espacio): para que la barra separe las ventanas
     Private appBarRegistrada As Boolean = False
+    ' alto de la barra (lo recalcula ColocarAppBar)
     Private altoBarra As Integer = 40   ' Alto actual de la barra
     Private timerConexion As Timer ' revisa cada 3 s que los procesos sigan vivos
     Private timerSensores As Timer
     Private adbRuta As String
     Private serial As String
     Private proceso As Process
+    ' activación
     Private activado As Boolean = False
     Private pulsaciones As Integer = 0
     Private computadora As LibreHardwareMonitor.Hardware.Computer
     Private lecturas As Integer = 0
+    ' servidor local:
     Private servidor As Net.Sockets.TcpListener
     Private hiloServidor As Threading.Thread
     Private clienteWifi As Net.Sockets.TcpClient
@@ -158,7 +167,9 @@ Partial Public Class CoolWordPc
     Private textoFanGpu As String = "—"
     Private fanAplicado As Integer = -1
     Private adl As ControlFanAdl
+    ' alto de la barra elegido a mano (0 = automático).
     Private alturaPersonalizada As Integer = 0
+    ' ancho de la barra como % de la pantalla
     ''' <summary>
     ''' A percentage of the screen width; for example, 80 on a 1920 px screen gives 1536 px.
     ''' </summary>
@@ -170,10 +181,13 @@ Partial Public Class CoolWordPc
     Private servidorHttp As ServidorHttpSensores
     Private cliente As ClienteServidor 'conexion como PC al servidor de sensores
     Private rutaCredenciales As String = IO.Path.Combine(Application.StartupPath, "servidor.dat")  'credenciales del servidor
+    ' Nombre de esta PC (hostname).
     Private nombrePc As String = Environment.MachineName 'nombre de esta PC con el que se registra en el servidor
+    ' Si está marcada, al cerrar la X la app se queda en la bandeja sin pedir confirmación.
     Private MinimizarAlCerrar As Boolean = False
     Private presentado As Boolean = False
     Private discosPares As New List(Of String())
+    ' ruta del registro (log) de diagnóstico
     Private rutaLog As String = IO.Path.Combine(Application.StartupPath, "QuadaLin.log")
     Private Const DPI_AWARENESS_CONTEXT_PER_MONITOR_AWARE_V2 As Integer = -4    ' API Win32: DPI awareness por monitor v2
     Private Const PUERTO_HTTP As Integer = 5059
@@ -253,7 +267,6 @@ Partial Public Class CoolWordPc
         panelBarra.Margin = New Padding(0)
         panelBarra.Padding = New Padding(0)
         panelBarra.BackColor = colorBarra
-        panelBarra.Dock = DockStyle.Fill
         AddHandler panelBarra.Paint, AddressOf PintarBarra
         AddHandler panelBarra.MouseClick, AddressOf ClicBarra
         AddHandler panelBarra.MouseMove, AddressOf MoverBarra

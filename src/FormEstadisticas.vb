@@ -646,7 +646,6 @@ Public Class FormEstadisticas
     Private Sub Refrescar(sender As Object, e As EventArgs)
         Try
             If cliente Is Nothing OrElse Not cliente.Conectado Then
-                Dim lblAvisoWinForm As New Label()
                 MessageBox.Show("No hay conexión con el servidor.", "Actualizar", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End If
