@@ -174,7 +174,7 @@ Partial Public Class CoolWordPc
     ' Alto personalizado (px lógicos/96) escalado al DPI; la barra se recoloca.
     Private Sub AplicarAlturaPersonalizada()
         Try
-            altoBarra = CInt(Math.Round(alturaPersonalizada * Me.CreateGraphics().DpiX / 96.0))
+            altoBarra = CInt(Math.Round(alturaPersonalizada * DpiBarra() / 96.0))
             If altoBarra < 22 Then altoBarra = 22
             ColocarAppBar()
             AplicarEsquinasRedondeadas()

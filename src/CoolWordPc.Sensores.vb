@@ -578,10 +578,7 @@ Partial Public Class CoolWordPc
     Private Sub AplicarEsquinasRedondeadas()
         Try
             ' The radius scales with DPI: 14 at 96 dpi and 21 at 144 dpi, with a minimum of 4.
-            Dim radio As Integer
-            Using g As Graphics = Me.CreateGraphics()
-                radio = CInt(RADIO_ESQUINA * g.DpiX / 96.0)
-            End Using
+            Dim radio As Integer = CInt(RADIO_ESQUINA * DpiBarra() / 96.0)
             If radio < 4 Then radio = 4
             Dim ruta As New GraphicsPath()
             Dim ancho As Integer = Me.Width, alto As Integer = Me.Height
@@ -600,6 +597,13 @@ Partial Public Class CoolWordPc
         Catch ex As Exception
         End Try
     End Sub
+
+    ' DPI horizontal de la barra (96 = 100 %); el Graphics que lo da se libera.
+    Private Function DpiBarra() As Single
+        Using g As Graphics = Me.CreateGraphics()
+            Return g.DpiX
+        End Using
+    End Function
 
     Private Function ColorPorTemp(t As Double) As Color
         ' NaN or values at or below 0 use the muted colour. From 80 up is red, 60 to 79 is yellow,
