@@ -106,7 +106,9 @@ Partial Public Class CoolWordPc
         If timerTopMost IsNot Nothing Then timerTopMost.Stop()
         If timerGif IsNot Nothing Then timerGif.Stop()
 
-        Using dlg As New FormOpciones(Me.TopMost, CInt(Math.Max(1, timerSensores.Interval / 1000)), ubicacion, mostrarReloj, mostrarIp, mostrarFan, mostrarFecha, AutoarranqueActivo(), nombrePc, If(alturaPersonalizada >= 22, alturaPersonalizada, 30), anchoPorcentaje, soloBandeja, mostrarFps)
+        ' El alto que muestra el cuadro (0 = automático se ve como 30); solo si cambia se aplica.
+        Dim alturaMostrada As Integer = If(alturaPersonalizada >= 22, alturaPersonalizada, 30)
+        Using dlg As New FormOpciones(Me.TopMost, CInt(Math.Max(1, timerSensores.Interval / 1000)), ubicacion, mostrarReloj, mostrarIp, mostrarFan, mostrarFecha, AutoarranqueActivo(), nombrePc, alturaMostrada, anchoPorcentaje, soloBandeja, mostrarFps)
             If dlg.ShowDialog(Me) = DialogResult.OK Then
 
                 ' frecuencia
@@ -135,7 +137,7 @@ Partial Public Class CoolWordPc
                 End If
 
                 ' Alto personalizado (lo que el usuario eligió, en px lógicos/96).
-                If dlg.AlturaBarra <> If(alturaPersonalizada >= 22, alturaPersonalizada, 30) Then
+                If dlg.AlturaBarra <> alturaMostrada Then
                     alturaPersonalizada = dlg.AlturaBarra
                     AplicarAlturaPersonalizada()
                 End If
